@@ -8,11 +8,11 @@ Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.InternalBooks
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBooks
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
-Imports LORVAVEX.EVRERA.GLOBAL
-Imports LORVAVEX.EVRERA.DataAccess
+Imports LORVAVEX.PROCNASA.GLOBAL
+Imports LORVAVEX.PROCNASA.DataAccess
 Imports LORVAVEX.MINETRA.CoreFoundation.Estuder
 Imports LORVAVEX.MINETRA.CoreFoundation.Estuder.EntityObjects
-Imports LORVAVEX.EVRERA
+Imports LORVAVEX.PROCNASA
 
 Namespace BusinessLayer
     ''' <summary>

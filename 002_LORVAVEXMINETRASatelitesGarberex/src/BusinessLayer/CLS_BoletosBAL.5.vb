@@ -13,7 +13,7 @@ Partial Public Class CLS_BoletosBAL
     ''' </summary>
     Public Async Sub LoadGeneralConfiguracion_BackEnd()
         Try
-            Dim configInfo As New CLS_HamptonOnQInfo
+            Dim configInfo As New CLS_GalbedexOnQInfo
             Dim ds
             BE.Uri = "https://ws.example/WS/backend/backendht_nc6/api"
             Await BE.LoginAsync(0, "usuario_demo", "XXXX")

@@ -93,17 +93,17 @@ Partial Public Class CLS_BoletosBAL
                 End If
                 CLS_EventLog.AppendToLogFile("buscando cliente")
                 If Not IsNothing(response) AndAlso response.Rows.Count > 0 Then
-                    operacion.Receptor.RazonSocial = response(0)("RazonSocial").ToString()
-                    operacion.Receptor.NombreComercial = response(0)("NombreComercial").ToString()
-                    operacion.Receptor.DomicilioFical.Calle = response(0)("Calle").ToString()
-                    operacion.Receptor.DomicilioFical.Colonia = response(0)("Colonia").ToString()
-                    operacion.Receptor.DomicilioFical.noExterior = response(0)("NoExterior").ToString()
-                    operacion.Receptor.DomicilioFical.Municipio = response(0)("Municipio").ToString()
-                    operacion.Receptor.DomicilioFical.Estado = response(0)("Estado").ToString()
-                    operacion.Receptor.DomicilioFical.Pais = response(0)("Pais").ToString()
-                    operacion.Receptor.DomicilioFical.CodigoPostal = response(0)("CodigoPostal").ToString()
-                    operacion.Receptor.ClaveCliente = response(0)("ClaveCliente").ToString()
-                    operacion.Receptor.RegimenFiscalReceptor = response(0)("RegimenFiscalReceptor").ToString()
+                    operacion.Receptor.RazonSocial = response.Rows(0)("RazonSocial").ToString()
+                    operacion.Receptor.NombreComercial = response.Rows(0)("NombreComercial").ToString()
+                    operacion.Receptor.DomicilioFical.Calle = response.Rows(0)("Calle").ToString()
+                    operacion.Receptor.DomicilioFical.Colonia = response.Rows(0)("Colonia").ToString()
+                    operacion.Receptor.DomicilioFical.noExterior = response.Rows(0)("NoExterior").ToString()
+                    operacion.Receptor.DomicilioFical.Municipio = response.Rows(0)("Municipio").ToString()
+                    operacion.Receptor.DomicilioFical.Estado = response.Rows(0)("Estado").ToString()
+                    operacion.Receptor.DomicilioFical.Pais = response.Rows(0)("Pais").ToString()
+                    operacion.Receptor.DomicilioFical.CodigoPostal = response.Rows(0)("CodigoPostal").ToString()
+                    operacion.Receptor.ClaveCliente = response.Rows(0)("ClaveCliente").ToString()
+                    operacion.Receptor.RegimenFiscalReceptor = response.Rows(0)("RegimenFiscalReceptor").ToString()
                     ' The folio's tax regime overrides the stored customer's, but only when the
                     ' customer was found.
                     If dtHeader.Columns.Contains("guest_tax_regime") Then
@@ -116,11 +116,11 @@ Partial Public Class CLS_BoletosBAL
 
 
             If dtHeader.Columns.Contains("arrival_date") Then
-                If Not IsDBNull(dtHeader(0)("arrival_date")) Then
+                If Not IsDBNull(dtHeader.Rows(0)("arrival_date")) Then
                     ' Missing, null or unparseable dates fall back to today. Dates are split on
                     ' "/" before checking.
-                    If IsDate(comprobarFechaInicial(Split(dtHeader(0)("arrival_date").ToString.Trim, "/"))) Then
-                        fechaInicial = comprobarFechaInicial(Split(dtHeader(0)("arrival_date").ToString.Trim, "/"))
+                    If IsDate(comprobarFechaInicial(Split(dtHeader.Rows(0)("arrival_date").ToString.Trim, "/"))) Then
+                        fechaInicial = comprobarFechaInicial(Split(dtHeader.Rows(0)("arrival_date").ToString.Trim, "/"))
                     Else
                         fechaInicial = Today
                     End If
@@ -132,9 +132,9 @@ Partial Public Class CLS_BoletosBAL
             End If
 
             If dtHeader.Columns.Contains("departure_date") Then
-                If Not IsDBNull(dtHeader(0)("departure_date")) Then
-                    If IsDate(comprobarFechaFinal(Split(dtHeader(0)("departure_date").ToString.Trim, "/"))) Then
-                        fechaFinal = comprobarFechaFinal(Split(dtHeader(0)("departure_date").ToString.Trim, "/"))
+                If Not IsDBNull(dtHeader.Rows(0)("departure_date")) Then
+                    If IsDate(comprobarFechaFinal(Split(dtHeader.Rows(0)("departure_date").ToString.Trim, "/"))) Then
+                        fechaFinal = comprobarFechaFinal(Split(dtHeader.Rows(0)("departure_date").ToString.Trim, "/"))
                     Else
                         fechaFinal = Today
                     End If

@@ -111,7 +111,7 @@ Partial Public Class CLS_BoletosBAL
             CoreException.CoreException_MoverArchivosImportacion_AError(FileInfo.Name, String.Format("{0}\error", mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida)))
 
             'Colocamos el mensaje
-            MinetraLogic.MOD_Interfase.SetNewMensaje("SourceError", LORVAVEX.MINETRA.Satelites.Garberex.EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, True, False)
+            MOD_Interfase.SetNewMensaje("SourceError", LORVAVEX.MINETRA.Satelites.Garberex.EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, True, False)
             Dim _bitacora As New CLS_Bitacora
             _bitacora.PushBitacora(gUsuario.ID, CLS_BitacoraInfo.eType.EstadoCuenta, msgInfo)
             CLS_EventLog.WriteToEventLog(msgInfo, "InterfazXMLOnQ", EventLogEntryType.Information, "Application")
@@ -203,7 +203,7 @@ Partial Public Class CLS_BoletosBAL
             CoreException.CoreException_MoverArchivosImportacion_AError(FileInfo.Name, String.Format("{0}\error", mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida)))
 
             'Colocamos el mensaje
-            MinetraLogic.MOD_Interfase.SetNewMensaje("SourceError", LORVAVEX.MINETRA.Satelites.Garberex.EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, False, True)
+            MOD_Interfase.SetNewMensaje("SourceError", LORVAVEX.MINETRA.Satelites.Garberex.EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, False, True)
             Dim _bitacora As New CLS_Bitacora
             _bitacora.PushBitacora(gUsuario.ID, CLS_BitacoraInfo.eType.EstadoCuenta, msgInfo)
             CLS_EventLog.WriteToEventLog(msgInfo, "InterfazXMLOnQ", EventLogEntryType.Information, "Application")

@@ -8,8 +8,8 @@ Public Class CLS_ConsumosAYBBAL
     Public Const SubSetName As String = "SubSet-Garberex_Consumos"
 
     Dim m_EntityObjectDAL As New DataLayer.CLS_ConsumosAYBDAL
-    Dim GalbedexImportProcessBAL As New Dalvatix.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
-    Dim RenvovikOnQConfigInfo As New Dalvatix.EntityObjects.Interfaces.CLS_GalbedexOnQInfo
+    Dim GalbedexImportProcessBAL As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
+    Dim RenvovikOnQConfigInfo As New Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo
     Public Const TemplateVersion As String = "4.2.1.5"
 
 
@@ -291,7 +291,7 @@ Public Class CLS_ConsumosAYBBAL
     ''' <summary>
     ''' Uses the configuration passed in, not the one the constructor loaded.
     ''' </summary>
-    Public Function GetConsumosAYB(ByVal RenvovikOnQConfigInfo As Dalvatix.EntityObjects.Interfaces.CLS_GalbedexOnQInfo) As DataTable
+    Public Function GetConsumosAYB(ByVal RenvovikOnQConfigInfo As Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo) As DataTable
         Dim DAL As New DataLayer.CLS_ConsumosAYBDAL
         Return DAL.GetConsumosAYB(RenvovikOnQConfigInfo)
     End Function
@@ -419,8 +419,8 @@ Public Class CLS_ConsumosAYBBAL
     Public Sub GeneraFacturaGlobal(Folios As String, Optional Interfase As Boolean = False)
         Try
 
-            Dim m_Bal As New Dalvatix.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
-            Dim Config As Dalvatix.EntityObjects.Interfaces.CLS_GalbedexOnQInfo = m_Bal.LoadGeneralConfiguracion()
+            Dim m_Bal As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
+            Dim Config As Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo = m_Bal.LoadGeneralConfiguracion()
             Dim Series = Config.SerieConsumos.Split(",")
 
             Dim mFacturas As New List(Of Integer)()

@@ -1,5 +1,5 @@
 #Region "Imports"
-Imports LORVAVEX.EVRERA
+Imports LORVAVEX.PROCNASA
 Imports LORVAVEX.MINETRA.CoreFoundation
 Imports LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects.Interfaces
 Imports LORVAVEX.MINETRA.Satelites.Facturak
@@ -157,7 +157,7 @@ Public Class CLS_ConsumosAYBDAL
 
             Dim bookBAL As New eBOOK.BusinessLayer.CLS_Book
             Dim serieInfo As New CLS_SerieInfo
-            Dim serieBAL As New BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
+            Dim serieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
 
             Dim sCentroConsumo As String = ""
             Dim vCentrosDeconsumo As String() = Cajas.Split("-")
@@ -306,7 +306,7 @@ Public Class CLS_ConsumosAYBDAL
 
                 SetNewMensaje($"Se genero la factura Global de Consumos: {comprobanteInfo.FolioSeries}-{comprobanteInfo.FolioNumber}", CLS_BitacoraINFO.eTipoMensaje.FacturaGlobal, Interfase)
 
-                Dim comprobanteBAL As New BusinessLayer.CLS_ComprobanteBAL
+                Dim comprobanteBAL As New Facturak.BusinessLayer.CLS_ComprobanteBAL
                 SetNewMensaje("Imprimiendo Factura Global", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
                 comprobanteInfo.Email = RenvovikOnQConfigInfo.CorreoFG
                 Dim res As Integer
@@ -389,7 +389,7 @@ Public Class CLS_ConsumosAYBDAL
 
     Public Function CancelaFactura(ByVal Prefactura As CLS_OperacionInfo, ByVal serie As CLS_SerieInfo, ByVal RenvovikOnQConfigInfo As CLS_GalbedexOnQInfo, Optional ByVal Interfase As Boolean = False) As Boolean
         Try
-            Dim comprobanteBAL As New BusinessLayer.CLS_ComprobanteBAL
+            Dim comprobanteBAL As New Facturak.BusinessLayer.CLS_ComprobanteBAL
 
             Dim cfdId As Integer = Prefactura.CfdId
             Dim cfdiBookId As Integer = Prefactura.CfdBookId
@@ -441,7 +441,7 @@ Public Class CLS_ConsumosAYBDAL
             If IsCancelled Then
                 'Se requiere obtener la configuración general para determinar la versión del CFD(I) que se está trabajando
                 'y mostrar mensajes acordes a la situación
-                Dim generalConfigBAL As New BusinessLayer.CLS_GeneralConfigBAL
+                Dim generalConfigBAL As New Facturak.BusinessLayer.CLS_GeneralConfigBAL
                 Dim generalConfigInfo As eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo = generalConfigBAL.LoadGeneralConfiguracion
 
                 If (generalConfigInfo.CFDVersion = eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.eCFDVersion.Cfdi_3_3 OrElse generalConfigInfo.CFDVersion = eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.eCFDVersion.Cfdi_3_2 OrElse generalConfigInfo.CFDVersion = eBOOK.EntityObjects.Facturak.CLS_GeneralConfigInfo.eCFDVersion.Cfdi_3_0) AndAlso res > 0 Then
@@ -514,7 +514,7 @@ Public Class CLS_ConsumosAYBDAL
         Dim operacionInfo As New CLS_OperacionInfo
         Dim txtFacturas As IO.StreamReader = Nothing
 
-        Dim igeBal As New BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
+        Dim igeBal As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
         Dim generalConfigInfo As New CLS_GalbedexOnQInfo
         generalConfigInfo = igeBal.LoadGeneralConfiguracion()
 
@@ -956,7 +956,7 @@ Public Class CLS_ConsumosAYBDAL
 
 
                     serieInfo = New CLS_SerieInfo
-                    Dim serieBAL As New BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
+                    Dim serieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
                     serieInfo = serieBAL.GetSeriesBySerie(IIf(serieConsumoName <> String.Empty, serieConsumoName, IIf(Not IsDBNull(generalConfigInfo.Serie.ToString()), generalConfigInfo.Serie.ToString(), serieBAL.GetSerie(IdSerie:=1))))
 
                     Dim sucursalinfo As New CLS_SurcursalInfo
@@ -1062,11 +1062,11 @@ Public Class CLS_ConsumosAYBDAL
         Dim txtPagos As IO.StreamReader = Nothing
         Dim sMsgTXT As String = ""
 
-        Dim igeBal2 As New BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
+        Dim igeBal2 As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
         Dim generalConfigInfo As New CLS_GalbedexOnQInfo
         generalConfigInfo = igeBal2.LoadGeneralConfiguracion()
 
-        Dim comprobanteBal As New BusinessLayer.CLS_ComprobanteBAL
+        Dim comprobanteBal As New Facturak.BusinessLayer.CLS_ComprobanteBAL
         Dim comprobanteInfo As New CLS_ComprobanteInfo
         Try
             Dim NumCheque As String = fileInfo.Name.Split("_")(2).Split(".")(0)
@@ -1190,8 +1190,8 @@ Public Class CLS_ConsumosAYBDAL
                     txtPagos.Dispose()
 
                     'Rutina para Crear el pago
-                    Dim serieBAL As New BusinessLayer.CLS_SerieBAL
-                    Dim comprobanteDoctoBAL As New BusinessLayer.CLS_ComprobanteBAL
+                    Dim serieBAL As New Facturak.BusinessLayer.CLS_SerieBAL
+                    Dim comprobanteDoctoBAL As New Facturak.BusinessLayer.CLS_ComprobanteBAL
                     Dim operacionBAL As New CLS_OperacionBAL
                     Dim listOperacion As New List(Of CLS_OperacionInfo)
 
@@ -1287,7 +1287,7 @@ Public Class CLS_ConsumosAYBDAL
 
                     End If
 
-                    Dim RecepcionPagosBal As New BusinessLayer.Complementos.CLS_RecepcionPagosBAL
+                    Dim RecepcionPagosBal As New Facturak.BusinessLayer.Complementos.CLS_RecepcionPagosBAL
                     Dim Pagos As New List(Of CLS_Pago)
                     Pagos.Add(Pago)
 
@@ -1404,7 +1404,7 @@ Public Class CLS_ConsumosAYBDAL
         Dim FolioDocRel As String = ""
 
         Dim serieInfo As New CLS_SerieInfo
-        Dim serieBAL As New BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
+        Dim serieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = [GLOBAL].CONFIG.SystemConnectionString}
         Dim bookBAL As New eBOOK.BusinessLayer.CLS_Book
         Dim bookinfo As New eBOOK.EntityObjects.CLS_BookInfo
         serieInfo = serieBAL.GetSeriesBySerie(Serie)
@@ -1425,7 +1425,7 @@ Public Class CLS_ConsumosAYBDAL
     End Function
 
     Private Sub CancelaPago(ByVal NoControl As String, ByVal Interfase As Boolean)
-        Dim comprobanteBal As New BusinessLayer.CLS_ComprobanteBAL
+        Dim comprobanteBal As New Facturak.BusinessLayer.CLS_ComprobanteBAL
         Dim comprobanteInfo As New CLS_ComprobanteInfo
         comprobanteInfo = comprobanteBal.GetComprobanteByNoControl("PAG", NoControl)
         Dim res As Integer = comprobanteBal.CancelaComprobante(comprobanteInfo, True, Nothing, False)

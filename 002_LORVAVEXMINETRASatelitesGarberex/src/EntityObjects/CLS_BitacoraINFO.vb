@@ -3,7 +3,7 @@ Namespace EntityObjects
     ''' Log entry holding a message, its kind and its source. The parameterless constructor leaves
     ''' all three unset.
     ''' </summary>
-    Public Class CLS_BitacoraINFO
+    Partial Public Class CLS_BitacoraINFO
         Sub New()
 
         End Sub
@@ -14,20 +14,7 @@ Namespace EntityObjects
             Me.Source = Source
         End Sub
 
-        Enum eTipoMensaje
-            Standar
-            BlackStar
-            RedStar
-            Informacion
-            Pregunta
-            MsgError
-            Terminado
-            Excepcion
-            Warning
-        End Enum
-
         Public Property TipoMensaje As eTipoMensaje
-        Public Property Mensaje As String
         Public Property Source As String
     End Class
 End Namespace

@@ -60,7 +60,7 @@ End Namespace
 
 Namespace EntityObjects
 
-    Public Class CLS_BitacoraINFO
+    Partial Public Class CLS_BitacoraINFO
 
         ''' <summary>
         ''' Column names for this record; Id maps to the column "num_doc", not "Id", while the other

@@ -1,0 +1,369 @@
+' Stand-in for the maker's CoreFoundation framework (eBook books engine, Estuder log, Common data
+' layer, licence client): compile-level members that the job issues make do their work.
+Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.BusinessLayer
+    Public Class CLS_LicenseServiceProxy
+        Public Sub LicenseServiceActive()
+            Throw New NotImplementedException()
+        End Sub
+        Public Function GetProject(IdProject As Integer) As CLS_ProjectInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.EntityObjects
+    Public Class CLS_ProjectInfo
+        Public Property EbookServer As String
+        Public Property EbookUser As String
+        Public Property EbookPassword As String
+        Public Property EbookDatabase As String
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.Common.DataLayer
+    Public Class CLS_FieldValues
+        Public Sub New(FieldName As String, FieldValue As Object, FieldType As ModEnums.FieldType)
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.Common.DataLayer.DataAccess.SQL
+    Public Class SQLDisconectedSchema
+        Public Shared Function ExecuteNonQuery(Statement As String, ConnectionString As String, Timeout As Integer) As Integer
+            Throw New NotImplementedException()
+        End Function
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.Estuder.BusinessLayer
+    Public Class CLS_Bitacora
+        Public Sub PushBitacora(UserId As Integer, Type As CLS_BitacoraInfo.eType, Message As String)
+            Throw New NotImplementedException()
+        End Sub
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.Estuder.EntityObjects
+    Public Class CLS_BitacoraInfo
+        Public Enum eType
+            EstadoCuenta
+            [Error]
+        End Enum
+    End Class
+    Public Class CLS_OptionTypeInfo
+        Public Enum eConsoftElement
+            Principal
+        End Enum
+        Public Enum eMinetraElement
+            Subconjunto
+            Reporte
+            PorCondicion
+        End Enum
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook
+    Public Class ModFunciones
+        Public Shared Function CaracteresPermitidos(texto As String) As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
+    Public Class CLS_AssemblyStructure
+        Public ReadOnly Property ProgressTable As DataTable
+        Public Overridable Function ExecuteAssemblyBookStructure() As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Overridable Function GetAssemblyDescription() As String
+            Throw New NotImplementedException()
+        End Function
+        Public Overridable Function GetAssemblyIcon() As Image
+            Throw New NotImplementedException()
+        End Function
+        Public Overridable Function GetAssemblyName() As String
+            Throw New NotImplementedException()
+        End Function
+        Public Overridable Function GetAssemblyUrl() As String
+            Throw New NotImplementedException()
+        End Function
+        Public Overridable Function GetDefaultBookStruct() As List(Of CLS_BookStructure)
+            Throw New NotImplementedException()
+        End Function
+    End Class
+    Public Class CLS_Book
+        Public Function GetBook(BookName As String) As CLS_BookInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function GetBook(BookId As Integer) As CLS_BookInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function ChkifBookExists(BookName As String) As Boolean
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_BookStructure
+        Public Sub New(AssemblyName As String, BookInfo As CLS_BookInfo, Description As String, Template As CLS_Template)
+        End Sub
+    End Class
+    Public Class CLS_ReportBAL
+        Public Function GetReport(ReportName As String) As CLS_ReportInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function Save(Report As CLS_ReportInfo, Questions As List(Of CLS_ReportQuestionInfo)) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_Template
+        Public Property Id As Integer
+        Public Property Description As String
+        Public Property Fields As CLS_Template_Field_Collection = New CLS_Template_Field_Collection
+        Public Property TemplateType As CLS_TemplateInfo.eType
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_Template_Field_Collection
+        Public Sub Add(field As CLS_Template_Fields)
+            Throw New NotImplementedException()
+        End Sub
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_Template_Fields
+        Public Property BaseField As Integer
+        Public Property Coord_X As Integer
+        Public Property Coord_Y As Integer
+        Public Property Description As String
+        Public Property FieldName As String
+        Public Property FieldType As String
+        Public Property isMandatory As Boolean
+        Public Property TabIndex As Integer
+        Public Property Width As Integer
+        Public Property Hide As Boolean
+        Public Property Length As Integer
+        Public Property Read_Only As Boolean
+        Public Property DefaultValue As String
+        Public Property Letter As String
+        Public Property SectionType As Char
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class Functions
+        Public Shared Function NumeroALetra(Numero As Double) As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.DefaultBooks
+    Public Class Client
+        Public Function GetClient(Rfc As String) As CLS_ClientInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function GetClient(Rfc As String, IdCliente As Integer) As CLS_ClientInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function FindBy(Criteria As CLS_ClientInfo) As List(Of CLS_ClientInfo)
+            Throw New NotImplementedException()
+        End Function
+        Public Function Save(Client As CLS_ClientInfo) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBooks
+    Public Class CLS_Button
+        Public Function FindBy(Criteria As CLS_ButtonInfo) As List(Of CLS_ButtonInfo)
+            Throw New NotImplementedException()
+        End Function
+        Public Function Save(Button As CLS_ButtonInfo) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_SubSet
+        Public Function GetSubSetConfiguration(Code As String) As CLS_SubsetInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function Save(SubSet As CLS_SubsetInfo) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.DataLayer
+    Public Module Functions
+        Public Function GetHeaderTableName(BookName As String, CnnString As String) As String
+            Throw New NotImplementedException()
+        End Function
+        Public Function InsertinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, CnnString As String) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Function UpdateinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, Key As Integer, CnnString As String) As Integer
+            Throw New NotImplementedException()
+        End Function
+    End Module
+    Public Module ModEnums
+        Public Enum FieldType
+            NumericType
+            DateType
+            CharType
+            TextualFixedLength
+            TextualVariableLength
+            [Date]
+        End Enum
+    End Module
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.DataLayer.DefaultBooks
+    Public Class CLS_ProductDAO
+        Public Function FindBy(Criteria As CLS_ProductInfo) As List(Of CLS_ProductInfo)
+            Throw New NotImplementedException()
+        End Function
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
+    Public Class CLS_BookInfo
+        Public Property Id As Integer
+        Public Property Name As String
+        Public Property Description As String
+        Public Property HeaderTableName As String
+        Public Property DetailTableName As String
+        Public Property IsForModule As Boolean
+        Public Property ModuleName As String
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_ReportInfo
+        Public Property Id As Integer
+        Public Property Name As String
+        Public Property Description As String
+        Public Property ReportType As CLS_ReportInfo.eReportType
+        Public Property SQLStatement As String
+        Public Property StoredProcedure As String
+        Public Sub New()
+        End Sub
+        Public Enum eReportType
+            Query
+        End Enum
+    End Class
+    Public Class CLS_ReportQuestionInfo
+        Public Property FilterName As String
+        Public Property FilterPrompt As String
+        Public Property FieldType As String
+        Public Property CompareOperator As String
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_TemplateInfo
+        Public Enum eType
+            SERIE
+        End Enum
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.DefaultBooks
+    Public Class CLS_ClientInfo
+        Public Property RFC As String
+        Public Property ClaveCliente As String
+        Public Property RazonSocial As String
+        Public Property NombreComercial As String
+        Public Property Calle As String
+        Public Property Colonia As String
+        Public Property NoExterior As String
+        Public Property Municipio As String
+        Public Property Estado As String
+        Public Property Pais As String
+        Public Property CodigoPostal As String
+        Public Property Email As String
+        Public Property RegimenFiscalReceptor As String
+        Public Property UsoCFDI As String
+        Public Sub New()
+        End Sub
+    End Class
+    Public Class CLS_ProductInfo
+        Public Property Code As String
+        Public Property ClaveProdServ As String
+        Public Property ClaveUnidad As String
+        Public Sub New()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.Facturak
+    Public Class CLS_GeneralConfigInfo
+        Public Property CFDVersion As CLS_GeneralConfigInfo.eCFDVersion
+        Public Property IdGuardataProject As Integer
+        Public Property IsAutomaticSending2Guardata As Boolean
+        Public Enum eCFDVersion
+            Cfdi_3_0
+            Cfdi_3_2
+            Cfdi_3_3
+        End Enum
+    End Class
+End Namespace
+
+Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.InternalBooks
+    Public Class CLS_ButtonInfo
+        Public Property Id As Integer
+        Public Property ProgramName As String
+        Public Property ProgramSectionName As String
+        Public Property ProcessType As CLS_ButtonInfo.eType
+        Public Property Prompt As String
+        Public Property Description As String
+        Public Property ExeFullPath As String
+        Public Property ExeParameters As String
+        Public Property Order As Integer
+        Public Property IdConfiguracion As Integer
+        Public Property UpdateAfterExecution As Boolean
+        Public Property Enabled As Boolean
+        Public Property ConsoftOptionType As CLS_OptionTypeInfo.eConsoftElement
+        Public Property MinetraOptionType As CLS_OptionTypeInfo.eMinetraElement
+        Public Sub New()
+        End Sub
+        Public Enum eType
+            Process
+            Ejecutable
+            Minetra
+            ExeAsProcess
+        End Enum
+    End Class
+    Public Class CLS_SubsetInfo
+        Public Property Id As Integer
+        Public Property AllowEdit As Boolean
+        Public Property AllowNew As Boolean
+        Public Property Code As String
+        Public Property DisplayEmailButton As Boolean
+        Public Property DisplayExcelButton As Boolean
+        Public Property DisplayPreviewButton As Boolean
+        Public Property MultiSelect As Boolean
+        Public Property SourceId As Integer
+        Public Property SourceType As CLS_SubsetInfo.eSubSetSourceType
+        Public Property Title As String
+        Public Sub New()
+        End Sub
+        Public Enum eSubSetSourceType
+            Report
+            Reporte
+            _Report
+        End Enum
+    End Class
+End Namespace

@@ -1,0 +1,77 @@
+' Stand-in for the PROCNASA framework library (global configuration and user, sign-in, SQL Server
+' helper, event log, path helpers) and its book-creation module LORVAVEX.FACTURAK.Tablas.
+Namespace LORVAVEX.PROCNASA
+    Public Class CLS_ConfigInfo
+        ''' <summary>
+        ''' Read from the program's own app.config.
+        ''' </summary>
+        Public Property SystemConnectionString As String = Configuration.ConfigurationManager.AppSettings("SystemConnectionString")
+        Public Property ProjectCode As String
+    End Class
+    Public Module Funciones
+        Public Function mod_path_(Path As String) As String
+            Throw New NotImplementedException()
+        End Function
+        Public Function sqlEscape(Value As String) As String
+            Throw New NotImplementedException()
+        End Function
+    End Module
+    Public Module [GLOBAL]
+        Public CONFIG As New CLS_ConfigInfo
+        Public gUsuario As New CLS_UsuarioInfo
+    End Module
+    Public Class CLS_UsuarioInfo
+        Public Property ID As Integer
+        Public Property Login As String
+        Public Property Password As String
+        Public Property Iniciales As String
+    End Class
+End Namespace
+
+Namespace LORVAVEX.PROCNASA.BusinessLayer
+    ''' <summary>
+    ''' Stand-in for the platform's sign-in: it checks nothing and fills gUsuario with the user and
+    ''' password the platform handed to the program.
+    ''' </summary>
+    Public Class CLS_SignIn
+        Public Shared Sub SignIn(User As String, Password As String)
+            [GLOBAL].gUsuario = New CLS_UsuarioInfo With {.ID = 1, .Login = User, .Password = Password, .Iniciales = Left(User, 3).ToUpper}
+        End Sub
+    End Class
+    Public Class CLS_EventLog
+        Public Shared Sub WriteToEventLog(Message As String, Source As String, EntryType As EventLogEntryType, LogName As String)
+            Throw New NotImplementedException()
+        End Sub
+        Public Shared Sub AppendToLogFile(Message As String)
+            Throw New NotImplementedException()
+        End Sub
+    End Class
+End Namespace
+
+Namespace LORVAVEX.PROCNASA.DataAccess
+    Public Class SqlHelper
+        Public Shared Function ExecuteDatatable(CommandText As String, ConnectionString As String) As DataTable
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function ExecuteDatatable(CommandText As String, ConnectionString As String, Timeout As Integer) As DataTable
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function ExecuteNonQuery(CommandText As String, ConnectionString As String, Timeout As Integer) As Integer
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function ExecuteScalar(CommandText As String, ConnectionString As String, Timeout As Integer) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Shared Function BuildSQLConnectionString(Server As String, User As String, Password As String, Database As String) As String
+            Throw New NotImplementedException()
+        End Function
+    End Class
+End Namespace
+
+Namespace LORVAVEX.FACTURAK
+    Public Module Tablas
+        Public Function CreateBook(BookName As String, Description As String, p3 As Boolean, Template As CLS_Template, p5 As Boolean, ConnectionString As String) As Integer
+            Throw New NotImplementedException()
+        End Function
+    End Module
+End Namespace
