@@ -22,21 +22,6 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.EntityObjects
     End Class
 End Namespace
 
-Namespace LORVAVEX.MINETRA.CoreFoundation.Common.DataLayer
-    Public Class CLS_FieldValues
-        Public Sub New(FieldName As String, FieldValue As Object, FieldType As ModEnums.FieldType)
-        End Sub
-    End Class
-End Namespace
-
-Namespace LORVAVEX.MINETRA.CoreFoundation.Common.DataLayer.DataAccess.SQL
-    Public Class SQLDisconectedSchema
-        Public Shared Function ExecuteNonQuery(Statement As String, ConnectionString As String, Timeout As Integer) As Integer
-            Throw New NotImplementedException()
-        End Function
-    End Class
-End Namespace
-
 Namespace LORVAVEX.MINETRA.CoreFoundation.Estuder.BusinessLayer
     Public Class CLS_Bitacora
         Public Sub PushBitacora(UserId As Integer, Type As CLS_BitacoraInfo.eType, Message As String)
@@ -75,88 +60,6 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook
 End Namespace
 
 Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
-    Public Class CLS_AssemblyStructure
-        Public ReadOnly Property ProgressTable As DataTable
-        Public Overridable Function ExecuteAssemblyBookStructure() As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Overridable Function GetAssemblyDescription() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Overridable Function GetAssemblyIcon() As Image
-            Throw New NotImplementedException()
-        End Function
-        Public Overridable Function GetAssemblyName() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Overridable Function GetAssemblyUrl() As String
-            Throw New NotImplementedException()
-        End Function
-        Public Overridable Function GetDefaultBookStruct() As List(Of CLS_BookStructure)
-            Throw New NotImplementedException()
-        End Function
-    End Class
-    Public Class CLS_Book
-        Public Function GetBook(BookName As String) As CLS_BookInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetBook(BookId As Integer) As CLS_BookInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function ChkifBookExists(BookName As String) As Boolean
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_BookStructure
-        Public Sub New(AssemblyName As String, BookInfo As CLS_BookInfo, Description As String, Template As CLS_Template)
-        End Sub
-    End Class
-    Public Class CLS_ReportBAL
-        Public Function GetReport(ReportName As String) As CLS_ReportInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(Report As CLS_ReportInfo, Questions As List(Of CLS_ReportQuestionInfo)) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_Template
-        Public Property Id As Integer
-        Public Property Description As String
-        Public Property Fields As CLS_Template_Field_Collection = New CLS_Template_Field_Collection
-        Public Property TemplateType As CLS_TemplateInfo.eType
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_Template_Field_Collection
-        Public Sub Add(field As CLS_Template_Fields)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_Template_Fields
-        Public Property BaseField As Integer
-        Public Property Coord_X As Integer
-        Public Property Coord_Y As Integer
-        Public Property Description As String
-        Public Property FieldName As String
-        Public Property FieldType As String
-        Public Property isMandatory As Boolean
-        Public Property TabIndex As Integer
-        Public Property Width As Integer
-        Public Property Hide As Boolean
-        Public Property Length As Integer
-        Public Property Read_Only As Boolean
-        Public Property DefaultValue As String
-        Public Property Letter As String
-        Public Property SectionType As Char
-        Public Sub New()
-        End Sub
-    End Class
     Public Class Functions
         Public Shared Function NumeroALetra(Numero As Double) As String
             Throw New NotImplementedException()
@@ -183,41 +86,7 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.DefaultBooks
     End Class
 End Namespace
 
-Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.InternalBooks
-    Public Class CLS_Button
-        Public Function FindBy(Criteria As CLS_ButtonInfo) As List(Of CLS_ButtonInfo)
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(Button As CLS_ButtonInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_SubSet
-        Public Function GetSubSetConfiguration(Code As String) As CLS_SubsetInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(SubSet As CLS_SubsetInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-End Namespace
-
 Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.DataLayer
-    Public Module Functions
-        Public Function GetHeaderTableName(BookName As String, CnnString As String) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Function InsertinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, CnnString As String) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function UpdateinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, Key As Integer, CnnString As String) As Integer
-            Throw New NotImplementedException()
-        End Function
-    End Module
     Public Module ModEnums
         Public Enum FieldType
             NumericType
@@ -258,7 +127,14 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects
         Public Property Description As String
         Public Property ReportType As CLS_ReportInfo.eReportType
         Public Property SQLStatement As String
-        Public Property StoredProcedure As String
+        ''' <summary>
+        ''' The procedure that the report's statement runs (EXEC name ...).
+        ''' </summary>
+        Public ReadOnly Property StoredProcedure As String
+            Get
+                Return Text.RegularExpressions.Regex.Match(If(SQLStatement, ""), "^\s*EXEC\s+(\w+)", Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(1).Value
+            End Get
+        End Property
         Public Sub New()
         End Sub
         Public Enum eReportType
@@ -361,9 +237,10 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.EntityObjects.InternalBooks
         Public Sub New()
         End Sub
         Public Enum eSubSetSourceType
+            Book
             Report
-            Reporte
-            _Report
+            Reporte = Report
+            _Report = Report
         End Enum
     End Class
 End Namespace

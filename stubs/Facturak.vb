@@ -82,8 +82,14 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Function GetOperacion(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
             Throw New NotImplementedException()
         End Function
+        ''' <summary>
+        ''' Adds to the book's tables the columns of its template that they lack.
+        ''' </summary>
         Public Sub CheckFields(BookName As String)
-            Throw New NotImplementedException()
+            Dim book = New CLS_Book().GetBook(BookName)
+            Using connection = Stubs.SqlServer.Open(BookEngine.ConnectionString)
+                BookEngine.CreateTables(connection, book.Id)
+            End Using
         End Sub
         Public Sub New()
         End Sub
@@ -203,7 +209,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         End Sub
     End Class
     Public Class CLS_SucursalDAO
-        Public Const BookName As String = ""
+        Public Const BookName As String = "Sucursales"
         Public Property ConnectionString As String
         Public Function GetSucursal(idsucursal As Integer) As CLS_SurcursalInfo
             Throw New NotImplementedException()
@@ -239,7 +245,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
     End Class
     Public Class CLS_TipoComprobanteBAL
         Public Function GetTipoComprobante(OperationType As Integer) As CLS_TipoComprobanteInfo
-            Throw New NotImplementedException()
+            Return BookEngine.Find(Of CLS_TipoComprobanteInfo)("TiposComprobante", "TipoOperacion = @t", Params("@t", OperationType)).FirstOrDefault
         End Function
         Public Sub New()
         End Sub
@@ -266,6 +272,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public gSystemConfig As New CLS_SystemConfigInfo
     End Module
     Public Enum TypeCFD
+        Ingreso
         Egreso
     End Enum
 End Namespace
@@ -354,13 +361,13 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     Public Class CLS_SerieBAL
         Public Property ConnectionString As String
         Public Function GetSeriesBySerie(Serie As String) As CLS_SerieInfo
-            Throw New NotImplementedException()
+            Return New DataLayer.CLS_SerieDAO().GetSerieBySerie(Serie)
         End Function
         Public Function GetSerie(IdSerie As Integer) As CLS_SerieInfo
-            Throw New NotImplementedException()
+            Return DataLayer.CLS_SerieDAO.FindSeries("Id = @id", Params("@id", IdSerie)).FirstOrDefault
         End Function
         Public Function GetSeries() As List(Of CLS_SerieInfo)
-            Throw New NotImplementedException()
+            Return DataLayer.CLS_SerieDAO.FindSeries("num_doc > 0", Nothing)
         End Function
         Public Sub New()
         End Sub
@@ -404,8 +411,14 @@ End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces
     Public Class CLS_GalbedexOnQBAL
+        Public Const ConfigurationBookId As Integer = 305
+
+        ''' <summary>
+        ''' The interface configuration: the first live row of its book.
+        ''' </summary>
         Public Function LoadGeneralConfiguracion() As CLS_GalbedexOnQInfo
-            Throw New NotImplementedException()
+            Dim table = New CLS_Book().GetBook(ConfigurationBookId).HeaderTableName
+            Return BookEngine.Find(Of CLS_GalbedexOnQInfo)($"(SELECT IVAPorcentaje AS IVA, ISHPorcentaje AS ISH, FacturaMasDeUnaRazon AS FacturaMasDeUnaRazonSocial, * FROM {table})", "num_doc > 0 ORDER BY num_doc", Nothing).First
         End Function
         Public Sub ImportXML(File As FileInfo, Config As CLS_GalbedexOnQInfo)
             Throw New NotImplementedException()
@@ -416,13 +429,23 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces
 End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.DataLayer
+    ''' <summary>
+    ''' Series are the rows of the book Series (column Series holds the serie's name).
+    ''' </summary>
     Public Class CLS_SerieDAO
-        Public Const BookName As String = ""
+        Public Const BookName As String = "Series"
+        ''' <summary>
+        ''' The templates of type SERIE; the first column is the template's id.
+        ''' </summary>
         Public Function GetSimpleSeriesTemplateTable() As DataTable
-            Throw New NotImplementedException()
+            Return BookEngine.Query("SELECT Id, Description FROM eTemplates WHERE TemplateType = @t", Params("@t", CInt(CLS_TemplateInfo.eType.SERIE)))
         End Function
         Public Function GetSerieBySerie(Serie As String) As CLS_SerieInfo
-            Throw New NotImplementedException()
+            Return FindSeries("Serie = @s AND num_doc > 0", Params("@s", Serie)).FirstOrDefault
+        End Function
+        Friend Shared Function FindSeries(Where As String, Parameters As Dictionary(Of String, Object)) As List(Of CLS_SerieInfo)
+            Dim table = New CLS_Book().GetBook(BookName).HeaderTableName
+            Return BookEngine.Find(Of CLS_SerieInfo)($"(SELECT num_doc AS Id, Series AS Serie, * FROM {table})", Where, Parameters)
         End Function
         Public Sub New()
         End Sub

@@ -48,30 +48,3 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
     End Class
 End Namespace
 
-Namespace LORVAVEX.PROCNASA.DataAccess
-    Public Class SqlHelper
-        Public Shared Function ExecuteDatatable(CommandText As String, ConnectionString As String) As DataTable
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function ExecuteDatatable(CommandText As String, ConnectionString As String, Timeout As Integer) As DataTable
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function ExecuteNonQuery(CommandText As String, ConnectionString As String, Timeout As Integer) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function ExecuteScalar(CommandText As String, ConnectionString As String, Timeout As Integer) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function BuildSQLConnectionString(Server As String, User As String, Password As String, Database As String) As String
-            Throw New NotImplementedException()
-        End Function
-    End Class
-End Namespace
-
-Namespace LORVAVEX.FACTURAK
-    Public Module Tablas
-        Public Function CreateBook(BookName As String, Description As String, p3 As Boolean, Template As CLS_Template, p5 As Boolean, ConnectionString As String) As Integer
-            Throw New NotImplementedException()
-        End Function
-    End Module
-End Namespace

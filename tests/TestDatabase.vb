@@ -1,0 +1,21 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Points the program's connection string at a new, empty database file, which the platform's
+''' seed fills on first use.
+''' </summary>
+Public Module TestDatabase
+    Public Function Fresh() As String
+        Dim file = Path.Combine(Path.GetTempPath(), "garberex-test-" & Guid.NewGuid().ToString("N") & ".db")
+        LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString = "Data Source=" & file
+        Return file
+    End Function
+
+    Public Function Query(Sql As String) As DataTable
+        Return LORVAVEX.PROCNASA.DataAccess.SqlHelper.ExecuteDatatable(Sql, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString)
+    End Function
+
+    Public Function Scalar(Sql As String) As Object
+        Return Query(Sql).Rows(0)(0)
+    End Function
+End Module
