@@ -2,15 +2,18 @@
 ' payments, the hotel folio interface configuration): compile-level members that the job issues
 ' make do their work.
 Namespace LORVAVEX.MINETRA.Satelites.Facturak
-    Public Class CLS_AddendaInfo
-    End Class
-    Public Class CLS_CompaniaBAL
-        Public Property ConnectionString As String
-        Public Function GetCompaniaInfo() As CLS_CompaniaInfo
+    Partial Public Class CLS_OperacionBAL
+        Public Function Save(Operacion As CLS_OperacionInfo) As Integer
             Throw New NotImplementedException()
         End Function
-        Public Sub New()
-        End Sub
+        Public Function GetOperacionByNumeroControl(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
+            Throw New NotImplementedException()
+        End Function
+        Public Function GetOperacionByComprobante(Serie As CLS_SerieInfo, BookId As Integer, Id As Integer) As CLS_OperacionInfo
+            Throw New NotImplementedException()
+        End Function
+    End Class
+    Public Class CLS_AddendaInfo
     End Class
     Public Class CLS_CompaniaInfo
         Public Property DomicilioFical As CLS_DomicilioInfo = New CLS_DomicilioInfo
@@ -55,42 +58,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Property Estado As String
         Public Property Pais As String
         Public Property CodigoPostal As String
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_OperacionBAL
-        Public Property ConnectionString As String
-        Public Function Save(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(Operacion As CLS_OperacionInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function CreateCfdWithLorvavexLibrary2(Operacion As CLS_OperacionInfo, Addenda As CLS_AddendaInfo) As CLS_ComprobanteInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetOperacionByNumeroControl(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetOperacionByComprobante(Serie As CLS_SerieInfo, BookId As Integer, Id As Integer) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_OperacionDAO
-        Public Function GetOperacion(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        ''' <summary>
-        ''' Adds to the book's tables the columns of its template that they lack.
-        ''' </summary>
-        Public Sub CheckFields(BookName As String)
-            Dim book = New CLS_Book().GetBook(BookName)
-            Using connection = Stubs.SqlServer.Open(BookEngine.ConnectionString)
-                BookEngine.CreateTables(connection, book.Id)
-            End Using
-        End Sub
         Public Sub New()
         End Sub
     End Class
@@ -208,15 +175,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Sub New()
         End Sub
     End Class
-    Public Class CLS_SucursalDAO
-        Public Const BookName As String = "Sucursales"
-        Public Property ConnectionString As String
-        Public Function GetSucursal(idsucursal As Integer) As CLS_SurcursalInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
     Public Class CLS_SurcursalInfo
         Public Property Id As Integer
         Public Property Nombre As String
@@ -236,12 +194,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Property ZonaHoraria As String
         Public Sub New()
         End Sub
-    End Class
-    Public Class CLS_SystemConfigInfo
-        Public Property InputDirectory As String
-        Public Property ModuleName As String
-        Public Property ApplicationDirectory As String
-        Public Property TempDirectory As String
     End Class
     Public Class CLS_TipoComprobanteBAL
         Public Function GetTipoComprobante(OperationType As Integer) As CLS_TipoComprobanteInfo
@@ -268,9 +220,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
             Throw New NotImplementedException()
         End Sub
     End Class
-    Public Module MOD_General
-        Public gSystemConfig As New CLS_SystemConfigInfo
-    End Module
     Public Enum TypeCFD
         Ingreso
         Egreso
@@ -311,7 +260,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.Business
 End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
-    Public Class CLS_ComprobanteBAL
+    Partial Public Class CLS_ComprobanteBAL
         Public Function GetComprobantesPendientesEnvioTableSS() As DataTable
             Throw New NotImplementedException()
         End Function
@@ -325,9 +274,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
             Throw New NotImplementedException()
         End Sub
         Public Function SendReciboNomina(Comprobante As CLS_ComprobanteInfo, p2 As Object, p3 As Object, p4 As Object) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function PrintAndSendByMail(Comprobante As CLS_ComprobanteInfo, printPdf As Boolean, sendMailPdfXml As Boolean) As Integer
             Throw New NotImplementedException()
         End Function
         Public Function CancelaCFDIRetry(comprobante As CLS_ComprobanteInfo, cancelReason As String, replaceId As String, retrieveCFDI As Boolean) As Integer

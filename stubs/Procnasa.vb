@@ -9,8 +9,11 @@ Namespace LORVAVEX.PROCNASA
         Public Property ProjectCode As String
     End Class
     Public Module Funciones
+        ''' <summary>
+        ''' The folder with its closing backslash.
+        ''' </summary>
         Public Function mod_path_(Path As String) As String
-            Throw New NotImplementedException()
+            Return If(Path.EndsWith("\"), Path, Path & "\")
         End Function
         Public Function sqlEscape(Value As String) As String
             Throw New NotImplementedException()

@@ -112,3 +112,10 @@ INSERT INTO dbENC305 (num_doc, DirectorioDeEntrada, DirectorioDeSalida, IVAPorce
     ServidorTCA, UsuarioTCA, PassTCA, dbTCA, AgruparDetalle, EditarDetalle, ImprimirFactura) VALUES
  (1, 'Interfaz\Entrada', 'Interfaz\Salida', 16, 3, 'A', 0, 4, 0, 0, 'XAXX010101000', 'PG', 'CXC', 'EST', 'REST-AYB,BAR-AYB', '23:30',
   'facturacion@hotel.example', 'Interfaz\Consumos', 'Interfaz\Boletos', '', 'POS', 0, 0, 0);
+
+-- Comprobantes kept by the stamping stand-in (book id 200 in ComprobanteBookId), and addenda by RFC.
+CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, FolioSeries NVARCHAR(20), FolioNumber INTEGER, FechaTimbrado DATETIME,
+    UUID NVARCHAR(50) COLLATE NOCASE, IsSent BIT, CFDXML TEXT, TotalEnLetras NVARCHAR(250), Total NUMERIC, CertificadoSAT NVARCHAR(50), TimbreDigital TEXT,
+    Email NVARCHAR(250), IsCancelled BIT, isCancelledSAT BIT, IsCancelledInGuardata BIT, Version NVARCHAR(10), ReceptorRfc NVARCHAR(20), EmisorRFC NVARCHAR(20),
+    OperationBookId INTEGER, OperationId INTEGER, Moneda NVARCHAR(10));
+CREATE TABLE Addendas (Rfc NVARCHAR(20) COLLATE NOCASE, Descripcion NVARCHAR(100));
