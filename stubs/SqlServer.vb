@@ -4,7 +4,8 @@
 ' [dbo].[X] -> X, IF EXISTS (... sys.objects ...) DROP PROCEDURE or TRIGGER [dbo].[X],
 ' CREATE PROCEDURE X @p type, ... AS <statements> (kept in a table), EXEC X args (runs the kept
 ' statements with each @p bound to its argument), CREATE TRIGGER X ON T AFTER <events> AS UPDATE T
-' ... WHERE k IN (SELECT k FROM inserted), and several statements in one command. A new, empty
+' ... WHERE k IN (SELECT k FROM inserted), and several statements in one command. An empty IN ()
+' list, which SQLite takes and SQL Server rejects, is refused as SQL Server does. A new, empty
 ' database file gets the platform's data from seed.sql.
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
@@ -174,6 +175,7 @@ Namespace Stubs
         ''' batch that only spaces separate get their semicolons.
         ''' </summary>
         Public Function Translate(Sql As String) As String
+            If Regex.IsMatch(Sql, "\bIN\s*\(\s*\)", RegexOptions.IgnoreCase) Then Throw New Exception("Incorrect syntax near ')'.")
             Sql = Regex.Replace(Sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
             Dim m = Regex.Match(Sql, "\bselect\s+top\s*\(?\s*(\d+)\s*\)?\s", RegexOptions.IgnoreCase)
             While m.Success

@@ -484,7 +484,7 @@ Namespace DataLayer
                 If Folios = "ALL" Then
                     ' isfacturado holds the Id of the invoice that billed each ticket, not just a
                     ' flag.
-                    Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc > 0 and isfacturado = 0", Libro.HeaderTableName, Id.ToString)
+                    Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc > 0 and isnull(isfacturado,0) = 0", Libro.HeaderTableName, Id.ToString)
                 Else
                     Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc in ({2})", Libro.HeaderTableName, Id.ToString, LimpiaFolios(Folios))
                 End If

@@ -224,7 +224,7 @@ Namespace DataLayer
                     ' Marking runs after Save and outside any transaction. If this statement
                     ' fails, the invoice exists while its folios stay pending and can be picked up
                     ' again.
-                    sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc > 0 and extranumerico10 = 0 and RFC = '{2}'", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlTexto(RFC))
+                    sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc > 0 and isnull(extranumerico10,0) = 0 and RFC = '{2}'", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlTexto(RFC))
                 Else
                     sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc in ({2})", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlNumeros(Folios))
                 End If
