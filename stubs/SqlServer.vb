@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: the platform's database is one SQLite file (Mono.Data.Sqlite), named by
 ' the connection string. The T-SQL that the project sends is run as it is; only these forms are
 ' mapped: isnull(a,b) -> ifnull(a,b) (SQLite's parser takes ISNULL for an operator), top(n) / top n -> limit n, N'..' -> '..',
+' dateadd(day, n, x) -> datetime(x, 'n day'),
 ' [dbo].[X] -> X, IF EXISTS (... sys.objects ...) DROP PROCEDURE or TRIGGER [dbo].[X],
 ' CREATE PROCEDURE X @p type, ... AS <statements> (kept in a table), EXEC X args (runs the kept
 ' statements with each @p bound to its argument), CREATE TRIGGER X ON T AFTER <events> AS UPDATE T
@@ -170,11 +171,12 @@ Namespace Stubs
         End Function
 
         ''' <summary>
-        ''' isnull becomes ifnull; top(n) becomes limit n at the end of its SELECT; statements of a
+        ''' isnull becomes ifnull; dateadd(day, n, x) becomes datetime(x, 'n day'); top(n) becomes limit n at the end of its SELECT; statements of a
         ''' batch that only spaces separate get their semicolons.
         ''' </summary>
         Public Function Translate(Sql As String) As String
             Sql = Regex.Replace(Sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
+            Sql = Regex.Replace(Sql, "\bdateadd\s*\(\s*day\s*,\s*(-?\d+)\s*,\s*([@\w.]+)\s*\)", "datetime($2, '$1 day')", RegexOptions.IgnoreCase)
             Dim m = Regex.Match(Sql, "\bselect\s+top\s*\(?\s*(\d+)\s*\)?\s", RegexOptions.IgnoreCase)
             While m.Success
                 Dim close = EndOfStatement(Sql, m.Index + m.Length)
