@@ -53,8 +53,11 @@ End Namespace
 
 Namespace LORVAVEX.MINETRA.CoreFoundation.eBook
     Public Class ModFunciones
+        ''' <summary>
+        ''' The text with only its letters, digits and spaces.
+        ''' </summary>
         Public Shared Function CaracteresPermitidos(texto As String) As String
-            Throw New NotImplementedException()
+            Return New String(If(texto, "").Where(Function(c) Char.IsLetterOrDigit(c) OrElse c = " "c).ToArray)
         End Function
     End Class
 End Namespace

@@ -9,11 +9,16 @@ Namespace LORVAVEX.PROCNASA
         Public Property ProjectCode As String
     End Class
     Public Module Funciones
+        ''' <summary>
+        ''' The folder path in this system's form (a backslash separates folders too), with its closing
+        ''' separator; an empty path stays empty.
+        ''' </summary>
         Public Function mod_path_(Path As String) As String
-            Throw New NotImplementedException()
+            Path = If(Path, "").Trim.Replace("\"c, IO.Path.DirectorySeparatorChar)
+            Return If(Path = "" OrElse Path.EndsWith(IO.Path.DirectorySeparatorChar), Path, Path & IO.Path.DirectorySeparatorChar)
         End Function
         Public Function sqlEscape(Value As String) As String
-            Throw New NotImplementedException()
+            Return If(Value, "").Replace("'", "''")
         End Function
     End Module
     Public Module [GLOBAL]
@@ -39,11 +44,14 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
         End Sub
     End Class
     Public Class CLS_EventLog
+        ''' <summary>
+        ''' The event log is the file EventLog.txt in the program's folder.
+        ''' </summary>
         Public Shared Sub WriteToEventLog(Message As String, Source As String, EntryType As EventLogEntryType, LogName As String)
-            Throw New NotImplementedException()
+            AppendToLogFile($"{Source} {EntryType}: {Message}")
         End Sub
         Public Shared Sub AppendToLogFile(Message As String)
-            Throw New NotImplementedException()
+            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EventLog.txt"), $"{Now:yyyy-MM-dd HH:mm:ss} {Message}{Environment.NewLine}")
         End Sub
     End Class
 End Namespace

@@ -112,3 +112,46 @@ INSERT INTO dbENC305 (num_doc, DirectorioDeEntrada, DirectorioDeSalida, IVAPorce
     ServidorTCA, UsuarioTCA, PassTCA, dbTCA, AgruparDetalle, EditarDetalle, ImprimirFactura) VALUES
  (1, 'Interfaz\Entrada', 'Interfaz\Salida', 16, 3, 'A', 0, 4, 0, 0, 'XAXX010101000', 'PG', 'CXC', 'EST', 'REST-AYB,BAR-AYB', '23:30',
   'facturacion@hotel.example', 'Interfaz\Consumos', 'Interfaz\Boletos', '', 'POS', 0, 0, 0);
+
+-- BACKEND (issue 9): what the platform's web back end serves to the hotel folio import.
+-- The customers book (BackEndCore.EntityTypes.Customer = 103), with the columns the import reads.
+INSERT INTO eBooks (cve_bloq, des_bloq, Description, HeaderTableName, DetailTableName, IsForModule, ModuleName) VALUES
+ (103, 'Clientes', 'Clientes', 'dbENC103', 'dbDET103', 0, 'Facturak');
+CREATE TABLE dbENC103 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, num_doc INTEGER, RFC NVARCHAR(20) COLLATE NOCASE, ClaveCliente NVARCHAR(50),
+    RazonSocial NVARCHAR(250), NombreComercial NVARCHAR(250), Calle NVARCHAR(100), NoExterior NVARCHAR(50), Colonia NVARCHAR(100), Municipio NVARCHAR(100),
+    Estado NVARCHAR(100), Pais NVARCHAR(50), CodigoPostal NVARCHAR(10), Email NVARCHAR(200), RegimenFiscalReceptor NVARCHAR(10), UsoCFDI NVARCHAR(10));
+CREATE TABLE dbDET103 (IdDet INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, num_doc INTEGER);
+INSERT INTO dbENC103 (num_doc, RFC, ClaveCliente, RazonSocial, NombreComercial, Calle, NoExterior, Colonia, Municipio, Estado, Pais, CodigoPostal, Email, RegimenFiscalReceptor, UsoCFDI) VALUES
+ (1, 'EDE010101AB1', 'C0001', 'Empresa Demo SA de CV', 'Empresa Demo', 'Reforma', '222', 'Juárez', 'Cuauhtémoc', 'Ciudad de México', 'México', '06600', 'facturas@empresa.example', '601', 'G03');
+-- Book 170's codes for the folio's charges: CodigoProducto is matched against the start of trans_desc;
+-- TipoCuenta 0 no VAT, 1 VAT included, 2 VAT and ExtraNumerico2 included, 3 VAT added; ISH and IVA are taxes.
+INSERT INTO dbENC170 (num_doc, clave, Descripcion, ayuda, desglozaiva, GeneraISH, ClaveProdServ, ClaveUnidad, CodigoProducto, TipoCuenta) VALUES
+ (6, 'HAB', 'Hospedaje', 0, 1, 1, '90111800', 'E48', 'ROOM CHARGE', 1),
+ (7, 'MINI', 'Minibar', 0, 1, 0, '90101501', 'H87', 'MINIBAR', 1),
+ (8, 'SPA', 'Servicios de spa', 0, 1, 0, '85121800', 'E48', 'SPA', 2),
+ (9, 'LAV', 'Lavandería', 0, 0, 0, '91111502', 'E48', 'LAUNDRY', 3),
+ (10, 'TAXI', 'Transportación', 0, 0, 0, '78111804', 'E48', 'TAXI', 0),
+ (11, 'ISH', 'Impuesto sobre hospedaje', 0, 0, 0, NULL, NULL, 'ISH', 0),
+ (12, 'IVA', 'Impuesto al valor agregado', 0, 0, 0, NULL, NULL, 'IVA', 0);
+-- The folio's payment descriptions and their SAT payment form.
+CREATE TABLE FormasPagoPMS (Descripcion NVARCHAR(100) COLLATE NOCASE PRIMARY KEY, ClaveSAT NVARCHAR(2));
+INSERT INTO FormasPagoPMS VALUES ('CASH', '01'), ('CHECK', '02'), ('TRANSFER', '03'), ('CREDIT CARD', '04'), ('VISA', '04'), ('MASTERCARD', '04'),
+ ('AMEX', '04'), ('DEBIT CARD', '28'), ('DIRECT BILL', '99');
+-- The header rows of the series' invoice books with their book id (the tables are built after this script).
+CREATE VIEW vFacturasSeries AS
+ SELECT 1 AS BookId, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC1 UNION ALL
+ SELECT 2, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC2 UNION ALL
+ SELECT 3, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC3 UNION ALL
+ SELECT 4, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC4 UNION ALL
+ SELECT 5, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC5 UNION ALL
+ SELECT 6, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC6;
+-- The back end's reports: a folio (@FOLIO, the file's folio; @NODEORDEN, confirmation 0 room) invoiced
+-- or pre-invoiced in the serie @SERIE; the SAT payment form of a payment description @CLAVE.
+INSERT INTO eReports (Id, Name, Description, ReportType, SQLStatement) VALUES
+ (66, 'ISFACTURADO', 'Folio del PMS ya facturado', 0, 'SELECT count(*) AS ISFACTURADO FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
+   WHERE s.num_doc > 0 AND s.Series = @SERIE AND f.num_doc > 0 AND ifnull(f.IsGenerated, 0) = 1 AND ifnull(f.IsCancelled, 0) = 0
+   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO'),
+ (67, 'ISPREFACTURA', 'Folio del PMS ya en prefacturas', 0, 'SELECT count(*) AS ISPREFACTURA FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
+   WHERE s.num_doc > 0 AND s.Series = @SERIE AND f.num_doc > 0 AND ifnull(f.IsGenerated, 0) = 0 AND ifnull(f.IsCancelled, 0) = 0
+   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO'),
+ (10066, 'CLAVESAT', 'Clave SAT de la forma de pago', 0, 'SELECT ClaveSAT AS CLAVESAT FROM FormasPagoPMS WHERE Descripcion = @CLAVE');

@@ -29,12 +29,12 @@ Public Class ChkTests
         Dim fgTable = Scalar("select HeaderTableName from eBooks where des_bloq = 'Garberex_FGRecepcion'").ToString
         Assert.Contains("ExtraNumerico10", ColumnTypes(fgTable).Keys)
         Assert.Equal({"Garberex_Refacturar", "Garberex_rptBitacora", "Garberex_rptFacturasBoletos", "Garberex_rptFacturasConsumos", "Garberex_rptFacturasEmitidasTXT", "Garberex_rptFacturasPG"},
-                     Query("select Name from eReports order by Name").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+                     Query("select Name from eReports where Name like 'Garberex%' order by Name").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
         Assert.Equal("Garberex_spFacturasEmitidasTXT", New LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.CLS_ReportBAL().GetReport("Garberex_rptFacturasEmitidasTXT").StoredProcedure)
         Assert.Equal(0, Query("EXEC Garberex_spFacturasBoletos").Rows.Count)
         Assert.Equal(2L, Scalar("select count(*) from eButtons b join eSubsets s on b.IdConfiguracion = s.Id where s.Code = 'SubSet-Garberex_Boletos'"))
         Dim first = Counts()
-        Assert.Equal("15,6,3,8,9,6,12", first)
+        Assert.Equal("16,9,3,8,9,6,12", first)
 
         ' A second run finds every book, report, subset and button and adds nothing.
         chk.ExecuteAssemblyBookStructure()

@@ -115,8 +115,8 @@ Partial Public Class CLS_BoletosBAL
                 For Each item In Archivos
                     Dim NewFile = New FileInfo(item)
                     Dim NewNameFile As String = comprobarArchivo(NewFile)
-                    If Not File.Exists(String.Format("{0}\{1}", NewFile.Directory.FullName, NewNameFile)) Then
-                        File.Copy(NewFile.FullName, String.Format("{0}\{1}", NewFile.Directory.FullName, NewNameFile))
+                    If Not File.Exists(Path.Combine(NewFile.Directory.FullName, NewNameFile)) Then
+                        File.Copy(NewFile.FullName, Path.Combine(NewFile.Directory.FullName, NewNameFile))
                         File.Delete(NewFile.FullName)
                     End If
                 Next
@@ -187,6 +187,7 @@ Partial Public Class CLS_BoletosBAL
                             RenvovikOnQConfigInfo = GalbedexImportProcessBAL.LoadGeneralConfiguracion()
                         Else
                             LoadGeneralConfiguracion_BackEnd()
+                            RenvovikOnQConfigInfo = HamptomOnQConfigInfo
                         End If
                     End If
 

@@ -207,11 +207,11 @@ Partial Public Class CLS_BoletosBAL
             CLS_EventLog.AppendToLogFile("Guardando detalles")
 
             For Each dr As DataRow In dtTrans.Rows
-                ' A row is left off the invoice when a later row (higher entry_id) has the same
-                ' trans_id and accounting_id_desc and the negated amount. For a negative amount
-                ' the filter looks for the same negative amount instead. Example: charge 150 at
-                ' entry 10 and -150 at entry 12 means entry 10 is skipped.
-                Dim whereClause As String = $"trans_id = {dr("trans_id").ToString.Trim()}  and accounting_id_desc = '{dr("accounting_id_desc").ToString.Trim().Replace("'", "''")}' and ledger_entry_amount={If(dr("ledger_entry_amount") < 0, dr("ledger_entry_amount").ToString.Trim(), (dr("ledger_entry_amount") * -1).ToString.Trim)} AND entry_id>{dr("entry_id").ToString.Trim}"
+                ' A row is left off the invoice when another row with the same trans_id and
+                ' accounting_id_desc has the negated amount: a later one (higher entry_id) for a
+                ' charge, an earlier one for a reversal. Example: charge 150 at entry 10 and -150
+                ' at entry 12 leave both rows off.
+                Dim whereClause As String = $"trans_id = {dr("trans_id").ToString.Trim()}  and accounting_id_desc = '{dr("accounting_id_desc").ToString.Trim().Replace("'", "''")}' and ledger_entry_amount={(dr("ledger_entry_amount") * -1).ToString.Trim} AND entry_id{If(dr("ledger_entry_amount") < 0, "<", ">")}{dr("entry_id").ToString.Trim}"
                 Dim drundo() As DataRow = dtTrans.Select(whereClause)
                 If drundo Is Nothing OrElse drundo.Length = 0 Then
                     ' Payment rows never become invoice lines. They only decide the payment method
