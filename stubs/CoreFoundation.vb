@@ -101,8 +101,12 @@ End Namespace
 
 Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.DataLayer.DefaultBooks
     Public Class CLS_ProductDAO
+        ''' <summary>
+        ''' The products of the book eProduct whose clave is Criteria.Code; Nothing when there is none.
+        ''' </summary>
         Public Function FindBy(Criteria As CLS_ProductInfo) As List(Of CLS_ProductInfo)
-            Throw New NotImplementedException()
+            Dim result = BookEngine.Find(Of CLS_ProductInfo)($"(SELECT clave AS Code, * FROM {New CLS_Book().GetBook("eProduct").HeaderTableName})", "Code = @c", Params("@c", Criteria.Code))
+            Return If(result.Count = 0, Nothing, result)
         End Function
         Public Sub New()
         End Sub

@@ -3,13 +3,7 @@
 ' make do their work.
 Namespace LORVAVEX.MINETRA.Satelites.Facturak
     Partial Public Class CLS_OperacionBAL
-        Public Function Save(Operacion As CLS_OperacionInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
         Public Function GetOperacionByNumeroControl(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetOperacionByComprobante(Serie As CLS_SerieInfo, BookId As Integer, Id As Integer) As CLS_OperacionInfo
             Throw New NotImplementedException()
         End Function
     End Class
@@ -229,7 +223,7 @@ End Namespace
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.Business
     Public Class CLS_CFDIClaveUnidadBAL
         Public Function GetNombre(ClaveUnidad As String) As String
-            Throw New NotImplementedException()
+            Return BookEngine.Query("SELECT Nombre FROM CFDIClaveUnidad WHERE Clave = @c", Params("@c", ClaveUnidad)).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).FirstOrDefault
         End Function
         Public Sub New()
         End Sub
@@ -288,12 +282,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
         Public Function GetComprobanteByNoControl(Serie As String, NoControl As String) As CLS_ComprobanteInfo
             Throw New NotImplementedException()
         End Function
-        Public Function GetComprobanteByBookIdNum_Doc(ComprobanteId As Integer, ComprobanteBookId As Integer) As CLS_ComprobanteInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Shared Function GetCfdiStatus(EmisorRfc As String, ReceptorRfc As String, Total As Decimal, UUID As String) As CLS_CfdiStatusInfo
-            Throw New NotImplementedException()
-        End Function
         Public Sub New()
         End Sub
     End Class
@@ -320,7 +308,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     End Class
     Public Class CLS_SucursalBAL
         Public Function GetSucursales() As List(Of CLS_SurcursalInfo)
-            Throw New NotImplementedException()
+            Return BookEngine.Find(Of CLS_SurcursalInfo)($"(SELECT num_doc AS Id, * FROM {New CLS_Book().GetBook(CLS_SucursalDAO.BookName).HeaderTableName})", "Id > 0 ORDER BY Id", Nothing)
         End Function
         Public Sub New()
         End Sub

@@ -119,3 +119,10 @@ CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, Fo
     Email NVARCHAR(250), IsCancelled BIT, isCancelledSAT BIT, IsCancelledInGuardata BIT, Version NVARCHAR(10), ReceptorRfc NVARCHAR(20), EmisorRFC NVARCHAR(20),
     OperationBookId INTEGER, OperationId INTEGER, Moneda NVARCHAR(10));
 CREATE TABLE Addendas (Rfc NVARCHAR(20) COLLATE NOCASE, Descripcion NVARCHAR(100));
+
+-- Re-invoice job: the SAT unit keys (c_ClaveUnidad) with their names (CLS_CFDIClaveUnidadBAL), and the
+-- products HAB and ALI that it gives to "VENTA" lines.
+CREATE TABLE CFDIClaveUnidad (Clave NVARCHAR(10) COLLATE NOCASE PRIMARY KEY, Nombre NVARCHAR(100));
+INSERT INTO CFDIClaveUnidad VALUES ('E48', 'Unidad de servicio'), ('ACT', 'Actividad'), ('H87', 'Pieza'), ('DAY', 'Día');
+INSERT INTO dbENC170 (num_doc, clave, Descripcion, ayuda, desglozaiva, GeneraISH, ClaveProdServ, ClaveUnidad, TipoCuenta) VALUES
+ (6, 'HAB', 'Habitación', 1, 1, 1, '90111800', 'E48', 0), (7, 'ALI', 'Consumo de alimentos', 1, 1, 0, '90101501', 'E48', 0);

@@ -556,16 +556,16 @@ Namespace DataLayer
                 If l_Cancel Then
                     Dim l_InfoComprobante As New CLS_ComprobanteInfo
                     Dim OBalCfd As New CLS_ComprobanteBAL
-                    Dim l_QRYHeader = String.Format("select * from dbENC{0} where {1} = {2} and {1} > 0", CInt(l_BookId), "num_doc", CInt(l_Num_Doc))
+                    Dim l_QRYHeader = String.Format("select * from dbENC{0} where {1} in ({2}) and {1} > 0", CInt(l_BookId.Split(",")(0)), "num_doc", String.Join(",", l_Num_Doc.Split(",").Select(Function(d) CInt(d))))
                     Dim l_DtCFDI As DataTable = SqlHelper.ExecuteDatatable(l_QRYHeader, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
-                    If Not l_DtCFDI Is Nothing AndAlso l_DtCFDI.Rows.Count > 0 Then
-                        l_InfoComprobante = OBalCfd.GetComprobanteByBookIdNum_Doc(l_DtCFDI.Rows(0).Item("Comprobanteid"), l_DtCFDI.Rows(0).Item("ComprobanteBookid"))
+                    For Each l_RowCFDI As DataRow In l_DtCFDI.Rows
+                        l_InfoComprobante = OBalCfd.GetComprobanteByBookIdNum_Doc(l_RowCFDI.Item("Comprobanteid"), l_RowCFDI.Item("ComprobanteBookid"))
                         Dim l_InfoStatus = CLS_ComprobanteBAL.GetCfdiStatus(l_InfoComprobante.EmisorRFC, l_InfoComprobante.ReceptorRfc, l_InfoComprobante.Total, l_InfoComprobante.UUID)
                         If Not l_InfoStatus Is Nothing AndAlso l_InfoStatus.EsCancelable = CLS_ComprobanteInfo.eEsCancelable.NoSeCancela.ToString Then
                             MessageBox.Show(String.Format($"La Factura no se puede Refacturar ya que es un CFDI no Cancelable.", vbCrLf), "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Return 0
                         End If
-                    End If
+                    Next
 
                 End If
 
@@ -684,7 +684,7 @@ Namespace DataLayer
                         ' at the new document (#DOC# is filled in after Save). NoControl and
                         ' NoDeOrden become "X" followed by the old order number, with single
                         ' quotes doubled for the SQL literal. Example: order AB1 becomes 'XAB1'.
-                        l_UpdDet &= " " & String.Format("{3} Update {0} set extranumerico7 = {1}, NoControl = '{4}', NoDeOrden = '{4}' where num_doc = {2}", Info2.HeaderTableName, "#DOC#", l_DocNum, l_UpdDet, $"X{NoOrden}".Replace("'", "''"))
+                        l_UpdDet = String.Format("{3} Update {0} set extranumerico7 = {1}, NoControl = '{4}', NoDeOrden = '{4}' where num_doc = {2}", Info2.HeaderTableName, "#DOC#", l_DocNum, l_UpdDet, $"X{NoOrden}".Replace("'", "''"))
                         ' NoLote comes from the operation loaded for the first document. When it
                         ' is 0, the lines keep their default ExtraNumerico10.
                         NoLote = InfoOperacion.ExtraNumerico10
@@ -752,20 +752,20 @@ Namespace DataLayer
                                 OInfoOperacionDet.Descripcion = String.Format("HABITACION - {0}", OInfoOperacionDet.Codigo.ToString)
                                 OInfoOperacionDet.Codigo = "HAB"
                                 OInfoOperacionDet.Identificacion = "HAB"
-                                dtDetalle.Rows(0).Item("ClaveProdServ") = Nothing
-                                dtDetalle.Rows(0).Item("ClaveUnidad") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveProdServ") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveUnidad") = Nothing
                             ElseIf InfoOperacion.Serie.Serie = oInfoConfig.SerieBoletos Then
                                 OInfoOperacionDet.Descripcion = String.Format("ESTACIONAMIENTO - {0}", OInfoOperacionDet.Codigo.ToString)
                                 OInfoOperacionDet.Codigo = "EST"
                                 OInfoOperacionDet.Identificacion = "EST"
-                                dtDetalle.Rows(0).Item("ClaveProdServ") = Nothing
-                                dtDetalle.Rows(0).Item("ClaveUnidad") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveProdServ") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveUnidad") = Nothing
                             Else
                                 OInfoOperacionDet.Descripcion = String.Format("CONSUMO - {0}", OInfoOperacionDet.Codigo.ToString)
                                 OInfoOperacionDet.Codigo = "ALI"
                                 OInfoOperacionDet.Identificacion = "ALI"
-                                dtDetalle.Rows(0).Item("ClaveProdServ") = Nothing
-                                dtDetalle.Rows(0).Item("ClaveUnidad") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveProdServ") = Nothing
+                                dtDetalle.Rows(x).Item("ClaveUnidad") = Nothing
                             End If
                         End If
 
@@ -780,8 +780,8 @@ Namespace DataLayer
                             ClaveProd = listProducto(0).ClaveProdServ
                             ClaveUnidad = listProducto(0).ClaveUnidad
                         End If
-                        OInfoOperacionDet.ClaveProdServ = IIf(Not IsDBNull(dtDetalle.Rows(0).Item("ClaveProdServ")), dtDetalle.Rows(0).Item("ClaveProdServ").ToString.Trim, ClaveProd)
-                        OInfoOperacionDet.ClaveUnidad = IIf(Not IsDBNull(dtDetalle.Rows(0).Item("ClaveUnidad")), dtDetalle.Rows(0).Item("ClaveUnidad").ToString.Trim, ClaveUnidad)
+                        OInfoOperacionDet.ClaveProdServ = IIf(Not IsDBNull(dtDetalle.Rows(x).Item("ClaveProdServ")), dtDetalle.Rows(x).Item("ClaveProdServ").ToString.Trim, ClaveProd)
+                        OInfoOperacionDet.ClaveUnidad = IIf(Not IsDBNull(dtDetalle.Rows(x).Item("ClaveUnidad")), dtDetalle.Rows(x).Item("ClaveUnidad").ToString.Trim, ClaveUnidad)
                         Dim ADaoUnidades As Satelites.Facturak.Business.CLS_CFDIClaveUnidadBAL
                         ADaoUnidades = New Satelites.Facturak.Business.CLS_CFDIClaveUnidadBAL
                         Dim Nombre As String = ""
