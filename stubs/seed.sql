@@ -133,7 +133,7 @@ INSERT INTO dbENC103 (num_doc, RFC, ClaveCliente, RazonSocial, NombreComercial, 
 -- Book 170's codes for the folio's charges: CodigoProducto is matched against the start of trans_desc;
 -- TipoCuenta 0 no VAT, 1 VAT included, 2 VAT and ExtraNumerico2 included, 3 VAT added; ISH and IVA are taxes.
 INSERT INTO dbENC170 (num_doc, clave, Descripcion, ayuda, desglozaiva, GeneraISH, ClaveProdServ, ClaveUnidad, CodigoProducto, TipoCuenta) VALUES
- (6, 'HAB', 'Hospedaje', 0, 1, 1, '90111800', 'E48', 'ROOM CHARGE', 1),
+ (6, 'HAB', 'Hospedaje', 1, 1, 1, '90111800', 'E48', 'ROOM CHARGE', 1),
  (7, 'MINI', 'Minibar', 0, 1, 0, '90101501', 'H87', 'MINIBAR', 1),
  (8, 'SPA', 'Servicios de spa', 0, 1, 0, '85121800', 'E48', 'SPA', 2),
  (9, 'LAV', 'Lavandería', 0, 0, 0, '91111502', 'E48', 'LAUNDRY', 3),
@@ -162,3 +162,10 @@ INSERT INTO eReports (Id, Name, Description, ReportType, SQLStatement) VALUES
    WHERE s.num_doc > 0 AND s.Series = @SERIE AND f.num_doc > 0 AND ifnull(f.IsGenerated, 0) = 0 AND ifnull(f.IsCancelled, 0) = 0
    AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO'),
  (10066, 'CLAVESAT', 'Clave SAT de la forma de pago', 0, 'SELECT ClaveSAT AS CLAVESAT FROM FormasPagoPMS WHERE Descripcion = @CLAVE');
+
+-- Re-invoice job: the SAT unit keys (c_ClaveUnidad) with their names (CLS_CFDIClaveUnidadBAL), and the
+-- product ALI that it gives to "VENTA" lines (HAB is above).
+CREATE TABLE CFDIClaveUnidad (Clave NVARCHAR(10) COLLATE NOCASE PRIMARY KEY, Nombre NVARCHAR(100));
+INSERT INTO CFDIClaveUnidad VALUES ('E48', 'Unidad de servicio'), ('ACT', 'Actividad'), ('H87', 'Pieza'), ('DAY', 'Día');
+INSERT INTO dbENC170 (num_doc, clave, Descripcion, ayuda, desglozaiva, GeneraISH, ClaveProdServ, ClaveUnidad, TipoCuenta) VALUES
+ (13, 'ALI', 'Consumo de alimentos', 1, 1, 0, '90101501', 'E48', 0);
