@@ -1,9 +1,12 @@
 ' Stand-in for the maker's CoreFoundation framework (eBook books engine, Estuder log, Common data
 ' layer, licence client): compile-level members that the job issues make do their work.
 Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.BusinessLayer
+    ''' <summary>
+    ''' The licence service: its stand-in always refuses.
+    ''' </summary>
     Public Class CLS_LicenseServiceProxy
         Public Sub LicenseServiceActive()
-            Throw New NotImplementedException()
+            Throw New UnauthorizedAccessException("El servicio de licencias no autoriza esta instalación.")
         End Sub
         Public Function GetProject(IdProject As Integer) As CLS_ProjectInfo
             Throw New NotImplementedException()
@@ -64,25 +67,6 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer
         Public Shared Function NumeroALetra(Numero As Double) As String
             Throw New NotImplementedException()
         End Function
-    End Class
-End Namespace
-
-Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.BusinessLayer.DefaultBooks
-    Public Class Client
-        Public Function GetClient(Rfc As String) As CLS_ClientInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetClient(Rfc As String, IdCliente As Integer) As CLS_ClientInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function FindBy(Criteria As CLS_ClientInfo) As List(Of CLS_ClientInfo)
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(Client As CLS_ClientInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
     End Class
 End Namespace
 

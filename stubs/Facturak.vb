@@ -2,17 +2,6 @@
 ' payments, the hotel folio interface configuration): compile-level members that the job issues
 ' make do their work.
 Namespace LORVAVEX.MINETRA.Satelites.Facturak
-    Partial Public Class CLS_OperacionBAL
-        Public Function Save(Operacion As CLS_OperacionInfo) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetOperacionByNumeroControl(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetOperacionByComprobante(Serie As CLS_SerieInfo, BookId As Integer, Id As Integer) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-    End Class
     Public Class CLS_AddendaInfo
     End Class
     Public Class CLS_CompaniaInfo
@@ -96,9 +85,9 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Property BookName As String
         Public Property FechaFactura As Date
         Public Property InvoiceDate As Date
-        Public Property FormaPago As String
+        Public Property FormaPago As String = ""
         Public Property CondicionesPago As String
-        Public Property MetodoPago As String
+        Public Property MetodoPago As String = ""
         Public Property Moneda As String
         Public Property Paridad As Decimal
         Public Property UsoCFDI As String
@@ -152,7 +141,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         End Sub
     End Class
     Public Class CLS_ReceptorInfo
-        Public Property Rfc As String
+        Public Property Rfc As String = ""
         Public Property Email As String
         Public Property RazonSocial As String
         Public Property NombreComercial As String
@@ -227,20 +216,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
 End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.Business
-    Public Class CLS_CFDIClaveUnidadBAL
-        Public Function GetNombre(ClaveUnidad As String) As String
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_CFDIMonedaBAL
-        Public Function GetMonedas() As List(Of CLS_CFDIMonedaInfo)
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
     Public Class CLS_IoXMLBAL
         Public Class CLS_Interface2GuardataCore
             Public Sub New()
@@ -264,41 +239,16 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
         Public Function GetComprobantesPendientesEnvioTableSS() As DataTable
             Throw New NotImplementedException()
         End Function
-        Public Function GetComprobante(Comprobante As CLS_ComprobanteInfo) As CLS_ComprobanteInfo
-            Throw New NotImplementedException()
-        End Function
         Public Sub SetStatusEnvio(Comprobante As CLS_ComprobanteInfo)
             Throw New NotImplementedException()
         End Sub
-        Public Sub SetStatusCancelled(Comprobante As CLS_ComprobanteInfo)
-            Throw New NotImplementedException()
-        End Sub
         Public Function SendReciboNomina(Comprobante As CLS_ComprobanteInfo, p2 As Object, p3 As Object, p4 As Object) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function CancelaCFDIRetry(comprobante As CLS_ComprobanteInfo, cancelReason As String, replaceId As String, retrieveCFDI As Boolean) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function CancelaComprobante(comprobante As CLS_ComprobanteInfo, cancelReason As String) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function CancelaComprobante(comprobante As CLS_ComprobanteInfo, p2 As Boolean, p3 As Object, p4 As Boolean) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetComprobanteByNoControl(Serie As String, NoControl As String) As CLS_ComprobanteInfo
             Throw New NotImplementedException()
         End Function
         Public Function GetComprobanteByBookIdNum_Doc(ComprobanteId As Integer, ComprobanteBookId As Integer) As CLS_ComprobanteInfo
             Throw New NotImplementedException()
         End Function
         Public Shared Function GetCfdiStatus(EmisorRfc As String, ReceptorRfc As String, Total As Decimal, UUID As String) As CLS_CfdiStatusInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Sub New()
-        End Sub
-    End Class
-    Public Class CLS_GeneralConfigBAL
-        Public Function LoadGeneralConfiguracion() As CLS_GeneralConfigInfo
             Throw New NotImplementedException()
         End Function
         Public Sub New()
@@ -327,31 +277,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     End Class
     Public Class CLS_CfdiStatusInfo
         Public Property EsCancelable As String
-    End Class
-End Namespace
-
-Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Complementos
-    Public Class CLS_RecepcionPagosBAL
-        Public Function CreateOperacionPago(CodigoPostal As String, Rfc As String, RazonSocial As String, ResidenciaFiscal As String, NumRegIdTrib As String, p6 As String, NumOperacion As String) As CLS_OperacionInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function ConvertPagotoCFDPago(Pagos As List(Of CLS_Pago)) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function CreateCfdWithLorvavexLibrary2(Operacion As CLS_OperacionInfo, Pago As Object) As CLS_ComprobanteInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Function Save(Pagos As List(Of CLS_Pago)) As Integer
-            Throw New NotImplementedException()
-        End Function
-        Public Sub UpdatePagoGen(PagoId As Integer, ComprobanteId As Integer, ComprobanteBookId As Integer, opId As Integer)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub EnvioCorreoPago(PagoId As Integer, Email As String, p3 As Boolean, p4 As Boolean, p5 As Boolean)
-            Throw New NotImplementedException()
-        End Sub
-        Public Sub New()
-        End Sub
     End Class
 End Namespace
 

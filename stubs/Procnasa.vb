@@ -42,8 +42,11 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
         End Sub
     End Class
     Public Class CLS_EventLog
+        ''' <summary>
+        ''' The event log is the file EventLog.log beside the program.
+        ''' </summary>
         Public Shared Sub WriteToEventLog(Message As String, Source As String, EntryType As EventLogEntryType, LogName As String)
-            Throw New NotImplementedException()
+            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EventLog.log"), $"{Now:yyyy-MM-dd HH:mm:ss} {EntryType} {Source}: {Message}{Environment.NewLine}")
         End Sub
         Public Shared Sub AppendToLogFile(Message As String)
             Throw New NotImplementedException()

@@ -119,3 +119,31 @@ CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, Fo
     Email NVARCHAR(250), IsCancelled BIT, isCancelledSAT BIT, IsCancelledInGuardata BIT, Version NVARCHAR(10), ReceptorRfc NVARCHAR(20), EmisorRFC NVARCHAR(20),
     OperationBookId INTEGER, OperationId INTEGER, Moneda NVARCHAR(10));
 CREATE TABLE Addendas (Rfc NVARCHAR(20) COLLATE NOCASE, Descripcion NVARCHAR(100));
+
+-- Point-of-sale TXT imports (PROCESS CONSUMO): the clients book "Clientes" (num_doc is the client's
+-- key), the payments serie PAG and its book, payments and their related documents, the currency
+-- and unit catalogues, and Facturak's general configuration (CFDVersion 3 = CFDI 4.0, no Guardata).
+INSERT INTO eBooks (cve_bloq, des_bloq, Description, HeaderTableName, DetailTableName, IsForModule, ModuleName, TemplateId) VALUES
+ (7, 'Serie PAG', 'Complementos de pago', 'dbENC7', 'dbDET7', 0, 'Facturak', 1);
+INSERT INTO dbENC100 (num_doc, Series, rfc, operationtype, active, nextFolio, BookId, IsRetencion, TimbraFactura, OmitirFactura) VALUES
+ (7, 'PAG', 'HGA010101AB1', 3, 1, 1, 7, 0, 'SI', 0);
+INSERT INTO TiposComprobante VALUES (3, 'Pago', 2);
+INSERT INTO eBooks (cve_bloq, des_bloq, Description, HeaderTableName, DetailTableName, IsForModule, ModuleName) VALUES
+ (110, 'Clientes', 'Clientes', 'dbENC110', 'dbDET110', 0, 'eBook');
+CREATE TABLE dbENC110 (CVE_ENC INTEGER PRIMARY KEY AUTOINCREMENT, num_doc INTEGER, RFC NVARCHAR(20) COLLATE NOCASE, RazonSocial NVARCHAR(250),
+    NombreComercial NVARCHAR(250), Calle NVARCHAR(100), Colonia NVARCHAR(100), NoExterior NVARCHAR(50), Municipio NVARCHAR(100), Estado NVARCHAR(100),
+    Pais NVARCHAR(50), CodigoPostal NVARCHAR(10), Email NVARCHAR(250), RegimenFiscalReceptor NVARCHAR(10), UsoCFDI NVARCHAR(10));
+CREATE TABLE dbDET110 (IdDet INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER, num_doc INTEGER);
+CREATE TABLE Pagos (Id INTEGER PRIMARY KEY, OperacionId INTEGER, FechaPago DATETIME, FormaDePagoP NVARCHAR(10), MonedaP NVARCHAR(10), Monto NUMERIC,
+    NumOperacion NVARCHAR(100), TipoCambioP NVARCHAR(20), RFC NVARCHAR(20), RfcEmisorCtaOrd NVARCHAR(20), NomBancoOrdExt NVARCHAR(250), CtaOrdenante NVARCHAR(50),
+    RfcEmisorCtaBen NVARCHAR(20), CtaBeneficiario NVARCHAR(50), TipoCadPago NVARCHAR(10), CertPago TEXT, CadPago TEXT, SelloPago TEXT,
+    ComprobanteId INTEGER, ComprobanteBookId INTEGER);
+CREATE TABLE PagosDocumentos (Id INTEGER PRIMARY KEY, PagoId INTEGER, IdDocumento NVARCHAR(50), Serie NVARCHAR(20), Folio NVARCHAR(20), NoControl NVARCHAR(100),
+    NumParcialidad INTEGER, ImpSaldoAnt NUMERIC, ImpPagado NUMERIC, ImpSaldoInsoluto NUMERIC, MonedaDR NVARCHAR(10), TipoCambioDR NUMERIC,
+    MetodoDePagoDR NVARCHAR(10), ResidenciaFiscal NVARCHAR(10));
+CREATE TABLE Monedas (Clave NVARCHAR(3) PRIMARY KEY, Descripcion NVARCHAR(50), Decimales INTEGER);
+INSERT INTO Monedas VALUES ('MXN', 'Peso mexicano', 2), ('USD', 'Dólar americano', 2), ('EUR', 'Euro', 2);
+CREATE TABLE ClavesUnidad (Clave NVARCHAR(10) PRIMARY KEY, Nombre NVARCHAR(100));
+INSERT INTO ClavesUnidad VALUES ('E48', 'Unidad de servicio'), ('ACT', 'Actividad'), ('H87', 'Pieza');
+CREATE TABLE ConfiguracionGeneral (CFDVersion INTEGER, IdGuardataProject INTEGER, IsAutomaticSending2Guardata BIT);
+INSERT INTO ConfiguracionGeneral VALUES (3, 0, 0);

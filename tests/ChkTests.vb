@@ -34,7 +34,7 @@ Public Class ChkTests
         Assert.Equal(0, Query("EXEC Garberex_spFacturasBoletos").Rows.Count)
         Assert.Equal(2L, Scalar("select count(*) from eButtons b join eSubsets s on b.IdConfiguracion = s.Id where s.Code = 'SubSet-Garberex_Boletos'"))
         Dim first = Counts()
-        Assert.Equal("15,6,3,8,9,6,12", first)
+        Assert.Equal("17,6,3,8,9,6,14", first)
 
         ' A second run finds every book, report, subset and button and adds nothing.
         chk.ExecuteAssemblyBookStructure()

@@ -382,7 +382,7 @@ Public Class CLS_ConsumosAYBDAL
             Return comprobanteInfo.Id
 
         Catch ex As Exception
-            SetNewMensaje($"Genera Factura: {ex.Message}", Interfase, True)
+            SetNewMensaje($"Genera Factura: {ex.Message}", CLS_BitacoraINFO.eTipoMensaje.MsgError, Interfase)
             Return 0
         End Try
     End Function
@@ -608,7 +608,7 @@ Public Class CLS_ConsumosAYBDAL
                                     Case "# EXTERIOR"
                                         ' # EXTERIOR:#918
                                         operacionInfo.Receptor.DomicilioFical.noExterior = ValorPago.Split("#")(0).Trim()
-                                        operacionInfo.Receptor.DomicilioFical.noInterior = GetStringValue(Arreglo, 2)
+                                        If Arreglo.Count > 2 Then operacionInfo.Receptor.DomicilioFical.noInterior = GetStringValue(Arreglo, 2)
                                     Case "COLONIA"
                                         ' COLONIA:ZONA NORTE
                                         operacionInfo.Receptor.DomicilioFical.Colonia = ValorPago
@@ -933,7 +933,6 @@ Public Class CLS_ConsumosAYBDAL
                     txtFacturas.Dispose()
                 End If
 
-                If Not IsFacturaGlobal Then
                     Dim serieConsumos As String() = generalConfigInfo.SerieConsumos.Split(",")
                     Dim vcxc As String()
                     Dim serieConsumoName As String = ""
@@ -1000,6 +999,7 @@ Public Class CLS_ConsumosAYBDAL
                     End If
 
                     IO.File.Move(fileInfo.FullName, $"{Funciones.mod_path_((DirTempImportados))}{fileInfo.Name}")
+                    If IsFacturaGlobal Then Exit Sub
 
                     If IsFacturado(operacionInfo.NumeroControl, operacionInfo.Serie.Serie) Then
                         SetNewMensaje($"Consumo {operacionInfo.NumeroControl.ToString()} ya facturado en una agrupación.", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
@@ -1025,6 +1025,7 @@ Public Class CLS_ConsumosAYBDAL
                                 'Si existe pero no está generada
                                 SetNewMensaje($"Consumo {operacionInfoDB.NumeroControl.ToString()} ya existe como prefactura", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
                                 Dim idOperacion = operacionBal.Save(serieInfo, operacionInfo)
+                                operacionInfo.Id = idOperacion
                                 If generalConfigInfo.RFCPublicoGral.ToString.ToUpper.IndexOf(operacionInfo.Receptor.Rfc.ToString.ToUpper) < 0 Then
                                     GeneraFactura(operacionInfo, serieInfo, generalConfigInfo, Interfase:=True)
                                 End If
@@ -1046,7 +1047,6 @@ Public Class CLS_ConsumosAYBDAL
                             SetNewMensaje($"Proceso Terminado.", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
                         End If
                     End If
-                End If
             End If
         End If
     End Sub
