@@ -1,21 +1,6 @@
-' Stand-in for the Facturak members that the re-invoice job calls: an operation read back by its
-' book and document, saved as a new document of its book, the comprobante kept by the stamping
-' stand-in, and the SAT status service (no network: it answers from the comprobantes kept here).
-Namespace LORVAVEX.MINETRA.Satelites.Facturak
-    Partial Public Class CLS_OperacionBAL
-        ''' <summary>
-        ''' Saves the operation as a new document of its book (the serie's book when it has none).
-        ''' </summary>
-        Public Function Save(Operacion As CLS_OperacionInfo) As Integer
-            Return OperacionStore.Save(If(Operacion.BookId > 0, Operacion.BookId, Operacion.Serie.BookId), Operacion)
-        End Function
-
-        Public Function GetOperacionByComprobante(Serie As CLS_SerieInfo, BookId As Integer, Id As Integer) As CLS_OperacionInfo
-            Return OperacionStore.Load(BookId, Id)
-        End Function
-    End Class
-End Namespace
-
+' Stand-in for the Facturak members that the re-invoice job calls: the comprobante kept by the
+' stamping stand-in, and the SAT status service (no network: it answers from the comprobantes kept
+' here).
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     Partial Public Class CLS_ComprobanteBAL
         Public Function GetComprobanteByBookIdNum_Doc(ComprobanteId As Integer, ComprobanteBookId As Integer) As CLS_ComprobanteInfo

@@ -169,3 +169,23 @@ CREATE TABLE CFDIClaveUnidad (Clave NVARCHAR(10) COLLATE NOCASE PRIMARY KEY, Nom
 INSERT INTO CFDIClaveUnidad VALUES ('E48', 'Unidad de servicio'), ('ACT', 'Actividad'), ('H87', 'Pieza'), ('DAY', 'Día');
 INSERT INTO dbENC170 (num_doc, clave, Descripcion, ayuda, desglozaiva, GeneraISH, ClaveProdServ, ClaveUnidad, TipoCuenta) VALUES
  (13, 'ALI', 'Consumo de alimentos', 1, 1, 0, '90101501', 'E48', 0);
+
+-- Point-of-sale TXT imports (PROCESS CONSUMO): the payments serie PAG and its book, payments and their
+-- related documents, the currency catalogue, and Facturak's general configuration (CFDVersion 3 =
+-- CFDI 4.0, no Guardata). Its clients are those of the book Clientes above (num_doc is the client's key).
+INSERT INTO eBooks (cve_bloq, des_bloq, Description, HeaderTableName, DetailTableName, IsForModule, ModuleName, TemplateId) VALUES
+ (7, 'Serie PAG', 'Complementos de pago', 'dbENC7', 'dbDET7', 0, 'Facturak', 1);
+INSERT INTO dbENC100 (num_doc, Series, rfc, operationtype, active, nextFolio, BookId, IsRetencion, TimbraFactura, OmitirFactura) VALUES
+ (7, 'PAG', 'HGA010101AB1', 3, 1, 1, 7, 0, 'SI', 0);
+INSERT INTO TiposComprobante VALUES (3, 'Pago', 2);
+CREATE TABLE Pagos (Id INTEGER PRIMARY KEY, OperacionId INTEGER, FechaPago DATETIME, FormaDePagoP NVARCHAR(10), MonedaP NVARCHAR(10), Monto NUMERIC,
+    NumOperacion NVARCHAR(100), TipoCambioP NVARCHAR(20), RFC NVARCHAR(20), RfcEmisorCtaOrd NVARCHAR(20), NomBancoOrdExt NVARCHAR(250), CtaOrdenante NVARCHAR(50),
+    RfcEmisorCtaBen NVARCHAR(20), CtaBeneficiario NVARCHAR(50), TipoCadPago NVARCHAR(10), CertPago TEXT, CadPago TEXT, SelloPago TEXT,
+    ComprobanteId INTEGER, ComprobanteBookId INTEGER);
+CREATE TABLE PagosDocumentos (Id INTEGER PRIMARY KEY, PagoId INTEGER, IdDocumento NVARCHAR(50), Serie NVARCHAR(20), Folio NVARCHAR(20), NoControl NVARCHAR(100),
+    NumParcialidad INTEGER, ImpSaldoAnt NUMERIC, ImpPagado NUMERIC, ImpSaldoInsoluto NUMERIC, MonedaDR NVARCHAR(10), TipoCambioDR NUMERIC,
+    MetodoDePagoDR NVARCHAR(10), ResidenciaFiscal NVARCHAR(10));
+CREATE TABLE Monedas (Clave NVARCHAR(3) PRIMARY KEY, Descripcion NVARCHAR(50), Decimales INTEGER);
+INSERT INTO Monedas VALUES ('MXN', 'Peso mexicano', 2), ('USD', 'Dólar americano', 2), ('EUR', 'Euro', 2);
+CREATE TABLE ConfiguracionGeneral (CFDVersion INTEGER, IdGuardataProject INTEGER, IsAutomaticSending2Guardata BIT);
+INSERT INTO ConfiguracionGeneral VALUES (3, 0, 0);
