@@ -23,9 +23,12 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.EntityObjects
 End Namespace
 
 Namespace LORVAVEX.MINETRA.CoreFoundation.Estuder.BusinessLayer
+    ''' <summary>
+    ''' The platform's activity log: rows of the table Bitacora.
+    ''' </summary>
     Public Class CLS_Bitacora
         Public Sub PushBitacora(UserId As Integer, Type As CLS_BitacoraInfo.eType, Message As String)
-            Throw New NotImplementedException()
+            eBook.BookEngine.Query("INSERT INTO Bitacora (IdUsuario, Tipo, Mensaje, Fecha) VALUES (@u, @t, @m, @f)", eBook.BookEngine.Params("@u", UserId, "@t", CInt(Type), "@m", Message, "@f", Now))
         End Sub
         Public Sub New()
         End Sub

@@ -412,9 +412,13 @@ Namespace DevExpress.XtraGrid.Views.Grid
             End Get
         End Property
 
+        ''' <summary>
+        ''' Focuses the last row, which scrolls it into view.
+        ''' </summary>
         Public Sub MoveLast()
-            If RowCount = 0 Then Return
-            GridControl.FirstDisplayedScrollingRowIndex = RowCount - 1
+            Dim column = If(GridControl Is Nothing, Nothing, GridControl.Columns.Cast(Of DataGridViewColumn).FirstOrDefault(Function(c) c.Visible))
+            If RowCount = 0 OrElse column Is Nothing Then Return
+            GridControl.CurrentCell = GridControl.Rows(RowCount - 1).Cells(column.Index)
         End Sub
     End Class
 End Namespace

@@ -215,9 +215,19 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
     Public Class CoreException
         Inherits Exception
         Public Sub New(message As String, info As String)
+            MyBase.New(message)
         End Sub
+        ''' <summary>
+        ''' Moves a file of the import folder (gSystemConfig.InputDirectory) that failed to the
+        ''' error folder, replacing an earlier copy there.
+        ''' </summary>
         Public Shared Sub CoreException_MoverArchivosImportacion_AError(FileName As String, ErrorDirectory As String)
-            Throw New NotImplementedException()
+            Dim source = LORVAVEX.PROCNASA.Funciones.mod_path_(MOD_General.gSystemConfig.InputDirectory) & FileName
+            If Not File.Exists(source) Then Return
+            Directory.CreateDirectory(ErrorDirectory)
+            Dim target = LORVAVEX.PROCNASA.Funciones.mod_path_(ErrorDirectory) & FileName
+            If File.Exists(target) Then File.Delete(target)
+            File.Move(source, target)
         End Sub
     End Class
     Public Enum TypeCFD
@@ -261,15 +271,6 @@ End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     Partial Public Class CLS_ComprobanteBAL
-        Public Function GetComprobantesPendientesEnvioTableSS() As DataTable
-            Throw New NotImplementedException()
-        End Function
-        Public Function GetComprobante(Comprobante As CLS_ComprobanteInfo) As CLS_ComprobanteInfo
-            Throw New NotImplementedException()
-        End Function
-        Public Sub SetStatusEnvio(Comprobante As CLS_ComprobanteInfo)
-            Throw New NotImplementedException()
-        End Sub
         Public Sub SetStatusCancelled(Comprobante As CLS_ComprobanteInfo)
             Throw New NotImplementedException()
         End Sub
@@ -356,7 +357,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Complementos
 End Namespace
 
 Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces
-    Public Class CLS_GalbedexOnQBAL
+    Partial Public Class CLS_GalbedexOnQBAL
         Public Const ConfigurationBookId As Integer = 305
 
         ''' <summary>
@@ -366,9 +367,6 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces
             Dim table = New CLS_Book().GetBook(ConfigurationBookId).HeaderTableName
             Return BookEngine.Find(Of CLS_GalbedexOnQInfo)($"(SELECT IVAPorcentaje AS IVA, ISHPorcentaje AS ISH, FacturaMasDeUnaRazon AS FacturaMasDeUnaRazonSocial, * FROM {table})", "num_doc > 0 ORDER BY num_doc", Nothing).First
         End Function
-        Public Sub ImportXML(File As FileInfo, Config As CLS_GalbedexOnQInfo)
-            Throw New NotImplementedException()
-        End Sub
         Public Sub New()
         End Sub
     End Class

@@ -10,10 +10,10 @@ Namespace LORVAVEX.PROCNASA
     End Class
     Public Module Funciones
         ''' <summary>
-        ''' The folder with its closing backslash.
+        ''' The folder with its closing separator (a backslash on Windows, the platform's own here).
         ''' </summary>
         Public Function mod_path_(Path As String) As String
-            Return If(Path.EndsWith("\"), Path, Path & "\")
+            Return If(Path.EndsWith("\") OrElse Path.EndsWith(IO.Path.DirectorySeparatorChar), Path, Path & IO.Path.DirectorySeparatorChar)
         End Function
         Public Function sqlEscape(Value As String) As String
             Throw New NotImplementedException()
@@ -41,12 +41,18 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
             [GLOBAL].gUsuario = New CLS_UsuarioInfo With {.ID = 1, .Login = User, .Password = Password, .Iniciales = Left(User, 3).ToUpper}
         End Sub
     End Class
+    ''' <summary>
+    ''' The Windows event log's stand-in: lines of EventLog.txt in the program's folder.
+    ''' </summary>
     Public Class CLS_EventLog
+        Private Shared ReadOnly FileLock As New Object
         Public Shared Sub WriteToEventLog(Message As String, Source As String, EntryType As EventLogEntryType, LogName As String)
-            Throw New NotImplementedException()
+            AppendToLogFile(String.Format("{0} {1} {2}: {3}", LogName, EntryType, Source, Message))
         End Sub
         Public Shared Sub AppendToLogFile(Message As String)
-            Throw New NotImplementedException()
+            SyncLock FileLock
+                File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EventLog.txt"), String.Format("{0:yyyy-MM-dd HH:mm:ss} {1}{2}", Now, Message, Environment.NewLine))
+            End SyncLock
         End Sub
     End Class
 End Namespace

@@ -119,3 +119,6 @@ CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, Fo
     Email NVARCHAR(250), IsCancelled BIT, isCancelledSAT BIT, IsCancelledInGuardata BIT, Version NVARCHAR(10), ReceptorRfc NVARCHAR(20), EmisorRFC NVARCHAR(20),
     OperationBookId INTEGER, OperationId INTEGER, Moneda NVARCHAR(10));
 CREATE TABLE Addendas (Rfc NVARCHAR(20) COLLATE NOCASE, Descripcion NVARCHAR(100));
+
+-- Issue 7 (PROCESS): the platform's activity log (Estuder CLS_Bitacora).
+CREATE TABLE Bitacora (Id INTEGER PRIMARY KEY, IdUsuario INTEGER, Tipo INTEGER, Mensaje TEXT, Fecha DATETIME);

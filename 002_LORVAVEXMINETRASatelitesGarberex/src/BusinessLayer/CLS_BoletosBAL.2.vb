@@ -38,8 +38,8 @@ Partial Public Class CLS_BoletosBAL
             For Each OBJ In files
                 Dim removeArchivo As New IO.FileInfo(OBJ)
                 Dim NewNombreArchivo As String = comprobarArchivo(removeArchivo)
-                If Not IO.File.Exists(removeArchivo.Directory.FullName & "\" & NewNombreArchivo) Then
-                    IO.File.Copy(removeArchivo.FullName, removeArchivo.Directory.FullName & "\" & NewNombreArchivo)
+                If Not IO.File.Exists(IO.Path.Combine(removeArchivo.Directory.FullName, NewNombreArchivo)) Then
+                    IO.File.Copy(removeArchivo.FullName, IO.Path.Combine(removeArchivo.Directory.FullName, NewNombreArchivo))
                     IO.File.Delete(removeArchivo.FullName)
                 End If
             Next
@@ -175,8 +175,8 @@ Partial Public Class CLS_BoletosBAL
             For Each OBJFiles In files
                 Dim removeXML As New IO.FileInfo(OBJFiles)
                 Dim NewNombreArchivo As String = comprobarArchivo(removeXML)
-                If Not IO.File.Exists(String.Format("{0}\{1}", removeXML.Directory.FullName, NewNombreArchivo)) Then
-                    IO.File.Copy(removeXML.FullName, String.Format("{0}\{1}", removeXML.Directory.FullName, NewNombreArchivo))
+                If Not IO.File.Exists(IO.Path.Combine(removeXML.Directory.FullName, NewNombreArchivo)) Then
+                    IO.File.Copy(removeXML.FullName, IO.Path.Combine(removeXML.Directory.FullName, NewNombreArchivo))
                     IO.File.Delete(removeXML.FullName)
                 End If
             Next

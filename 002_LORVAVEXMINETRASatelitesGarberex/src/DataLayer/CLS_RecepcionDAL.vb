@@ -359,7 +359,7 @@ Namespace DataLayer
             Catch ex As Exception
                 Dim Mensaje As String = String.Format("ErrorImportacion: {0}: {1}", FileInfo.Name, ex.Message)
                 ex = New Facturak.CoreException(ex.Message, Mensaje)
-                Facturak.CoreException.CoreException_MoverArchivosImportacion_AError(FileInfo.Name, String.Format("{0}\error", PROCNASA.Funciones.mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida)))
+                Facturak.CoreException.CoreException_MoverArchivosImportacion_AError(FileInfo.Name, PROCNASA.Funciones.mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida) & "error")
                 SetNewMensaje("SourceError", EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, True, True)
                 Dim Bitacora As New CoreFoundation.Estuder.BusinessLayer.CLS_Bitacora
                 Bitacora.PushBitacora(PROCNASA.GLOBAL.gUsuario.ID, CoreFoundation.Estuder.EntityObjects.CLS_BitacoraInfo.eType.Error, Mensaje)
