@@ -43,15 +43,18 @@ Namespace LORVAVEX.PROCNASA.BusinessLayer
             [GLOBAL].gUsuario = New CLS_UsuarioInfo With {.ID = 1, .Login = User, .Password = Password, .Iniciales = Left(User, 3).ToUpper}
         End Sub
     End Class
+    ''' <summary>
+    ''' The Windows event log's stand-in: lines of EventLog.txt in the program's folder.
+    ''' </summary>
     Public Class CLS_EventLog
-        ''' <summary>
-        ''' The event log is the file EventLog.txt in the program's folder.
-        ''' </summary>
+        Private Shared ReadOnly FileLock As New Object
         Public Shared Sub WriteToEventLog(Message As String, Source As String, EntryType As EventLogEntryType, LogName As String)
-            AppendToLogFile($"{Source} {EntryType}: {Message}")
+            AppendToLogFile(String.Format("{0} {1} {2}: {3}", LogName, EntryType, Source, Message))
         End Sub
         Public Shared Sub AppendToLogFile(Message As String)
-            File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EventLog.txt"), $"{Now:yyyy-MM-dd HH:mm:ss} {Message}{Environment.NewLine}")
+            SyncLock FileLock
+                File.AppendAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "EventLog.txt"), String.Format("{0:yyyy-MM-dd HH:mm:ss} {1}{2}", Now, Message, Environment.NewLine))
+            End SyncLock
         End Sub
     End Class
 End Namespace

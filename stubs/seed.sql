@@ -110,8 +110,8 @@ CREATE TABLE dbDET305 (IdDet INTEGER PRIMARY KEY AUTOINCREMENT, CVE_ENC INTEGER,
 INSERT INTO dbENC305 (num_doc, DirectorioDeEntrada, DirectorioDeSalida, IVAPorcentaje, ISHPorcentaje, Serie, PreFactPorUser, TipoInterfaz,
     FacturaMasDeUnaRazon, TipoBusqueda, RFCPublicoGral, SeriePublicoGral, SerieCXC, SerieBoletos, SerieConsumos, HoraGeneraFG, CorreoFG,
     ServidorTCA, UsuarioTCA, PassTCA, dbTCA, AgruparDetalle, EditarDetalle, ImprimirFactura) VALUES
- (1, 'Interfaz\Entrada', 'Interfaz\Salida', 16, 3, 'A', 0, 4, 0, 0, 'XAXX010101000', 'PG', 'CXC', 'EST', 'REST-AYB,BAR-AYB', '23:30',
-  'facturacion@hotel.example', 'Interfaz\Consumos', 'Interfaz\Boletos', '', 'POS', 0, 0, 0);
+ (1, 'Interfaz/Entrada', 'Interfaz/Salida', 16, 3, 'A', 0, 4, 0, 0, 'XAXX010101000', 'PG', 'CXC', 'EST', 'REST-AYB,BAR-AYB', '23:30',
+  'facturacion@hotel.example', 'Interfaz/Consumos', 'Interfaz/Boletos', '', 'POS', 0, 0, 0);
 
 -- Comprobantes kept by the stamping stand-in (book id 200 in ComprobanteBookId), and addenda by RFC.
 CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, FolioSeries NVARCHAR(20), FolioNumber INTEGER, FechaTimbrado DATETIME,
@@ -189,3 +189,6 @@ CREATE TABLE Monedas (Clave NVARCHAR(3) PRIMARY KEY, Descripcion NVARCHAR(50), D
 INSERT INTO Monedas VALUES ('MXN', 'Peso mexicano', 2), ('USD', 'Dólar americano', 2), ('EUR', 'Euro', 2);
 CREATE TABLE ConfiguracionGeneral (CFDVersion INTEGER, IdGuardataProject INTEGER, IsAutomaticSending2Guardata BIT);
 INSERT INTO ConfiguracionGeneral VALUES (3, 0, 0);
+
+-- Issue 7 (PROCESS): the platform's activity log (Estuder CLS_Bitacora).
+CREATE TABLE Bitacora (Id INTEGER PRIMARY KEY, IdUsuario INTEGER, Tipo INTEGER, Mensaje TEXT, Fecha DATETIME);
