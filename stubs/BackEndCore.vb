@@ -48,7 +48,7 @@ Namespace BackEndCore
         Public Function CreateRowAsync(Json As String) As Task(Of Short)
             Dim post = JObject.Parse(Json)
             Dim book = Query("SELECT HeaderTableName, DetailTableName FROM eBooks WHERE cve_bloq = @id", Params("@id", CInt(post("bookid")))).Rows(0)
-            Dim id = CInt(Insert(book("HeaderTableName"), post("bookrowinfo")("fields_enc"), Nothing).Rows(0)(0))
+            Dim id = Insert(book("HeaderTableName"), post("bookrowinfo")("fields_enc"), Nothing)
             For Each detail In post("bookrowinfo")("details")
                 Insert(book("DetailTableName"), detail("fields_det"), id)
             Next
@@ -60,21 +60,16 @@ Namespace BackEndCore
             Return Task.FromResult(Of Object)(If(NothingWhenEmpty AndAlso table.Rows.Count = 0, Nothing, JArray.FromObject(table)))
         End Function
 
-        Private Shared Function Insert(Table As String, Fields As JToken, HeaderId As Object) As DataTable
-            Dim columns = Query($"PRAGMA table_info({Table})").Rows.Cast(Of DataRow).Select(Function(r) r("name").ToString).ToList
+        ''' <summary>
+        ''' The posted fields that are columns of the table, as a new row; returns its key.
+        ''' </summary>
+        Private Shared Function Insert(Table As String, Fields As JToken, HeaderId As Object) As Integer
+            Dim columns = BookEngine.Columns(Table)
             Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-            For Each field In Fields.Where(Function(f) f.Type = JTokenType.Object)
-                Dim name = columns.FirstOrDefault(Function(c) String.Equals(c, field("Field").ToString, StringComparison.OrdinalIgnoreCase))
-                If name IsNot Nothing Then values(name) = Value(field("type").ToString, field("Value"))
+            For Each field In Fields.Where(Function(f) f.Type = JTokenType.Object AndAlso columns.Contains(f("Field").ToString))
+                values(field("Field").ToString) = Value(field("type").ToString, field("Value"))
             Next
-            If HeaderId IsNot Nothing Then
-                values("CVE_ENC") = HeaderId
-                values("num_doc") = HeaderId
-            End If
-            Dim names = values.Keys.ToList
-            Dim parameters = names.Select(Function(n, i) New KeyValuePair(Of String, Object)("@p" & i, values(n))).ToDictionary(Function(p) p.Key, Function(p) p.Value)
-            Return Query($"INSERT INTO {Table} ({String.Join(",", names)}) VALUES ({String.Join(",", parameters.Keys)}); " &
-                         If(HeaderId Is Nothing, $"UPDATE {Table} SET num_doc = CVE_ENC WHERE CVE_ENC = last_insert_rowid(); ", "") & "SELECT last_insert_rowid()", parameters)
+            Return BookEngine.InsertRow(Table, values, HeaderId)
         End Function
 
         ''' <summary>

@@ -268,7 +268,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer
     End Class
     Public Class CLS_SucursalBAL
         Public Function GetSucursales() As List(Of CLS_SurcursalInfo)
-            Return BookEngine.Find(Of CLS_SurcursalInfo)($"(SELECT num_doc AS Id, * FROM {New CLS_Book().GetBook(CLS_SucursalDAO.BookName).HeaderTableName})", "Id > 0 ORDER BY Id", Nothing)
+            Return CLS_SucursalDAO.FindSucursales("Id > 0 ORDER BY Id", Nothing)
         End Function
         Public Sub New()
         End Sub

@@ -41,35 +41,25 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
             Next
         End Function
 
-        Private Function Columns(Table As String) As HashSet(Of String)
-            Return New HashSet(Of String)(BookEngine.Query($"PRAGMA table_info({Table})").Rows.Cast(Of DataRow).Select(Function(r) r("name").ToString), StringComparer.OrdinalIgnoreCase)
-        End Function
-
-        Private Function Insert(Table As String, Values As Dictionary(Of String, Object)) As DataTable
-            Return BookEngine.Query($"INSERT INTO {Table} ({String.Join(",", Values.Keys)}) VALUES ({String.Join(",", Values.Keys.Select(Function(k) "@" & k))})",
-                                    Values.ToDictionary(Function(v) "@" & v.Key, Function(v) v.Value))
-        End Function
-
         ''' <summary>
         ''' Saves the operation as a new document of the book; returns its num_doc.
         ''' </summary>
         Public Function Save(BookId As Integer, Operacion As CLS_OperacionInfo) As Integer
             Dim book = New CLS_Book().GetBook(BookId)
-            Dim headerColumns = Columns(book.HeaderTableName), detailColumns = Columns(book.DetailTableName)
+            Dim headerColumns = BookEngine.Columns(book.HeaderTableName), detailColumns = BookEngine.Columns(book.DetailTableName)
             Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             For Each field In HeaderFields(Operacion)
                 Dim value = field.Item2.GetValue(field.Item3)
                 If headerColumns.Contains(field.Item1) AndAlso (value IsNot Nothing OrElse Not values.ContainsKey(field.Item1)) Then values(field.Item1) = value
             Next
             If Operacion.Sucursal IsNot Nothing Then values("IdSucursal") = Operacion.Sucursal.Id
-            Insert(book.HeaderTableName, values)
-            Dim numDoc = CInt(BookEngine.Query($"UPDATE {book.HeaderTableName} SET num_doc = CVE_ENC WHERE CVE_ENC = (SELECT max(CVE_ENC) FROM {book.HeaderTableName}); SELECT max(CVE_ENC) FROM {book.HeaderTableName}").Rows(0)(0))
+            Dim numDoc = BookEngine.InsertRow(book.HeaderTableName, values)
             For Each line In Operacion.Detalle
-                Dim lineValues As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {{"CVE_ENC", numDoc}, {"num_doc", numDoc}}
+                Dim lineValues As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                 For Each p In line.GetType.GetProperties().Where(AddressOf IsSimple)
                     If detailColumns.Contains(DetailColumn(p.Name)) Then lineValues(DetailColumn(p.Name)) = p.GetValue(line)
                 Next
-                Insert(book.DetailTableName, lineValues)
+                BookEngine.InsertRow(book.DetailTableName, lineValues, numDoc)
             Next
             Return numDoc
         End Function
@@ -156,7 +146,10 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Const BookName As String = "Sucursales"
         Public Property ConnectionString As String
         Public Function GetSucursal(idsucursal As Integer) As CLS_SurcursalInfo
-            Return BookEngine.Find(Of CLS_SurcursalInfo)($"(SELECT num_doc AS Id, * FROM {New CLS_Book().GetBook(BookName).HeaderTableName})", "Id = @id", Params("@id", idsucursal)).FirstOrDefault
+            Return FindSucursales("Id = @id", Params("@id", idsucursal)).FirstOrDefault
+        End Function
+        Friend Shared Function FindSucursales(Where As String, Parameters As Dictionary(Of String, Object)) As List(Of CLS_SurcursalInfo)
+            Return BookEngine.Find(Of CLS_SurcursalInfo)($"(SELECT num_doc AS Id, * FROM {New CLS_Book().GetBook(BookName).HeaderTableName})", Where, Parameters)
         End Function
     End Class
 

@@ -62,6 +62,26 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook
             EnsureTables(connection, book("HeaderTableName"), book("DetailTableName"), fields)
         End Sub
 
+        Public Function Columns(Table As String) As HashSet(Of String)
+            Return New HashSet(Of String)(Query($"PRAGMA table_info({Table})").Rows.Cast(Of DataRow).Select(Function(r) r("name").ToString), StringComparer.OrdinalIgnoreCase)
+        End Function
+
+        ''' <summary>
+        ''' Adds a row to a book's table and returns its key. A header row (no HeaderId) takes its
+        ''' CVE_ENC as num_doc; a detail row takes its header's CVE_ENC and num_doc.
+        ''' </summary>
+        Public Function InsertRow(Table As String, Values As IDictionary(Of String, Object), Optional HeaderId As Object = Nothing) As Integer
+            Dim row As New Dictionary(Of String, Object)(Values, StringComparer.OrdinalIgnoreCase)
+            If HeaderId IsNot Nothing Then
+                row("CVE_ENC") = HeaderId
+                row("num_doc") = HeaderId
+            End If
+            Dim names = row.Keys.ToList
+            Dim parameters = names.Select(Function(n, i) New KeyValuePair(Of String, Object)("@p" & i, row(n))).ToDictionary(Function(p) p.Key, Function(p) p.Value)
+            Return CInt(Query($"INSERT INTO {Table} ({String.Join(",", names)}) VALUES ({String.Join(",", parameters.Keys)}); " &
+                              If(HeaderId Is Nothing, $"UPDATE {Table} SET num_doc = CVE_ENC WHERE CVE_ENC = last_insert_rowid(); ", "") & "SELECT last_insert_rowid()", parameters).Rows(0)(0))
+        End Function
+
         ''' <summary>
         ''' An object whose writable properties take the row's columns of the same name.
         ''' </summary>
@@ -123,11 +143,7 @@ Namespace LORVAVEX.MINETRA.CoreFoundation.eBook.DataLayer
         ''' Adds a header row; its num_doc is its CVE_ENC, and is returned.
         ''' </summary>
         Public Function InsertinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, CnnString As String) As Integer
-            Dim table = GetHeaderTableName(BookName, CnnString)
-            Dim parameters = Fields.ToDictionary(Function(f) "@" & f.FieldName, Function(f) f.FieldValue)
-            Dim sql = $"INSERT INTO {table} ({String.Join(",", Fields.Select(Function(f) f.FieldName))}) VALUES ({String.Join(",", parameters.Keys)}); " &
-                      $"UPDATE {table} SET num_doc = CVE_ENC WHERE CVE_ENC = last_insert_rowid(); SELECT last_insert_rowid()"
-            Return CInt(Query(sql, parameters).Rows(0)(0))
+            Return InsertRow(GetHeaderTableName(BookName, CnnString), Fields.ToDictionary(Function(f) f.FieldName, Function(f) f.FieldValue))
         End Function
 
         Public Function UpdateinBook(BookName As String, Fields As List(Of CLS_FieldValues), Values As Object, Key As Integer, CnnString As String) As Integer

@@ -54,8 +54,7 @@ Public Class ChkTests
 
     <Fact>
     Public Sub LogMessagesAreKeptInTheLogBook()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+        TestDatabase.Checked()
         InitMessageLogTable()
         SetNewMensaje("Factura global generada", CLS_BitacoraINFO.eTipoMensaje.FacturaGlobal)
         SetNewMensaje("solo en pantalla", CLS_BitacoraINFO.eTipoMensaje.Informacion, True, False)

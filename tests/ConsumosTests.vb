@@ -15,8 +15,7 @@ Public Class ConsumosTests
     ''' and centres 01, 02 and CXC bill in the series A, AYB and CXC.
     ''' </summary>
     Public Sub New()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+        TestDatabase.Checked()
         InitMessageLogTable()
         Directory.CreateDirectory(Path.Combine(Folder, "in"))
         BookEngine.Query("UPDATE dbENC305 SET ServidorTCA = @i, DirectorioDeSalida = @o, SerieConsumos = @s",

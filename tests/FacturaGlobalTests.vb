@@ -2,11 +2,6 @@ Imports LORVAVEX.MINETRA.Satelites.Garberex.BusinessLayer
 Imports LORVAVEX.MINETRA.Satelites.Garberex.DataLayer
 
 Public Class FacturaGlobalTests
-    Private Shared Sub Prepare()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
-    End Sub
-
     Private Shared Sub AddTicket(NumDoc As Integer, IdBoleto As Integer, Importe As Decimal)
         Query($"insert into Garberex_BoletosENC (num_doc, IdBoleto, IdPensionado, FechaEntrada, Placas, FechaSalida, HorasEstancia, HorasPagadas, HorasPorCobrar, IdSello, Tarifa, Descuento, ImporteaPagar, IdBoletoStatus, ImportePorCobrar, IdBoletoTipo, FechaSalidaReal, IsFacturado)
                values ({NumDoc}, {IdBoleto}, 1, '2026-12-15', 'ABC', '2026-12-15', 1, 1, 0, 0, 0, 0, {Importe}, 0, 0, 0, '2026-12-15', 0)")
@@ -14,7 +9,7 @@ Public Class FacturaGlobalTests
 
     <Fact>
     Public Sub FgbSavesOnePreInvoiceForTheListedTicketsAndMarksThem()
-        Prepare()
+        TestDatabase.Checked()
         AddTicket(1, 501, 116)
         AddTicket(2, 502, 58)
         AddTicket(3, 503, 232)
@@ -30,7 +25,7 @@ Public Class FacturaGlobalTests
 
     <Fact>
     Public Sub FgbAllStampsTheUnbilledTicketsOnceAndThenFindsNothing()
-        Prepare()
+        TestDatabase.Checked()
         AddTicket(1, 501, 116)
         Query("insert into Garberex_BoletosENC (num_doc, IdBoleto, ImporteaPagar, IdPensionado, FechaEntrada, FechaSalida, HorasEstancia, HorasPagadas, HorasPorCobrar, IdSello, Tarifa, Descuento, IdBoletoStatus, ImportePorCobrar, IdBoletoTipo, FechaSalidaReal)
                values (2, 502, 116, 1, '2026-12-15', '2026-12-15', 1, 1, 0, 0, 0, 0, 0, 0, 0, '2026-12-15')")
@@ -48,7 +43,7 @@ Public Class FacturaGlobalTests
 
     <Fact>
     Public Sub DelbHidesTheListedTicketsAndRefusesAListWithNoNumber()
-        Prepare()
+        TestDatabase.Checked()
         AddTicket(3, 503, 116)
         Dim dal As New CLS_BoletosDAL
         dal.EliminarFacturaGlobal("3")
@@ -58,7 +53,7 @@ Public Class FacturaGlobalTests
 
     <Fact>
     Public Sub FgrMakesOneInvoicePerRfcFromItsFolios()
-        Prepare()
+        TestDatabase.Checked()
         Dim fg = Scalar("select HeaderTableName from eBooks where des_bloq = 'Garberex_FGRecepcion'").ToString
         Query($"insert into {fg} (num_doc, NoDeOrden, RFC, TOT_Importe, IvaCalculado, ISHImporte, TotalAPagar, FormaDePago, Moneda, numIVA) values
                (1, 'H1001', 'XAXX010101000', 1000, 160, 30, 1190, '04', 'MXN', 16), (2, 'H1002', 'XAXX010101000', 500, 80, 15, 595, '01', 'MXN', 16),
@@ -74,7 +69,7 @@ Public Class FacturaGlobalTests
 
     <Fact>
     Public Sub FgcBillsOnlyTheChecksOfTheEntrysCentre()
-        Prepare()
+        TestDatabase.Checked()
         Query("insert into Garberex_ConsumosENC (num_doc, IdCheque, CentroConsumo, Turno, Sub_Total, Impuesto, ImporteaPagar, Propina, Fecha, IsFacturado, BookID) values
                (1, 9001, 'REST', '1', 232, 32, 252, 20, '2026-12-15', 0, 0), (2, 9002, 'BAR', '1', 116, 16, 116, 0, '2026-12-15', 0, 0)")
         Dim config = New LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL().LoadGeneralConfiguracion()

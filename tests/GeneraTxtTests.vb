@@ -15,8 +15,7 @@ Public Class GeneraTxtTests
 
     <Fact>
     Public Sub GeneraTxtListsTheIssuedInvoicesOfTheRangeInTheExportLayout()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+        TestDatabase.Checked()
         Dim first = Date.Today.AddDays(-3)
         Invoice("dbENC6", 1, first.AddHours(9), 100)
         Invoice("dbENC6", 2, Date.Today.AddHours(23).AddMinutes(59), 100.55D)

@@ -29,8 +29,7 @@ Public Class ProcessTests
     ''' in half an hour and one reception folio waiting for its global invoice.
     ''' </summary>
     Private Sub NewInterface()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+        TestDatabase.Checked()
         Dim root = Path.Combine(Path.GetTempPath(), "garberex-process-" & Guid.NewGuid().ToString("N"))
         Entrada = Directory.CreateDirectory(Path.Combine(root, "Entrada")).FullName
         Salida = Path.Combine(root, "Salida")

@@ -7,8 +7,7 @@ Imports LORVAVEX.MINETRA.Satelites.Garberex.DataLayer
 ''' </summary>
 Public Class RefacturarTests
     Private Shared Sub IssuedDocuments()
-        TestDatabase.Fresh()
-        Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+        TestDatabase.Checked()
         Query("INSERT INTO Comprobantes (Id, ComprobanteBookId, UUID, Total, EmisorRFC, ReceptorRfc) VALUES (1, 200, 'U5', 1340, 'HGA010101AB1', 'CLI010101AAA'), (2, 200, 'U6', 580, 'HGA010101AB1', 'CLI010101AAA');" &
               "INSERT INTO dbENC6 (CVE_ENC, num_doc, Moneda, RFC, numIVA, NoControl, NoDeOrden, IsGenerated, FolioSerie, FolioNumber, ComprobanteId, ComprobanteBookId, ExtraNumerico10) VALUES " &
               "(5, 5, 'PESOS', 'CLI010101AAA', 16, 'ORD5', 'ORD5', 1, 'NC', 10, 1, 200, 0), (6, 6, 'PESOS', 'CLI010101AAA', 16, 'ORD''6', 'ORD''6', 1, 'NC', 11, 2, 200, 0);" &

@@ -11,6 +11,14 @@ Public Module TestDatabase
         Return file
     End Function
 
+    ''' <summary>
+    ''' A new database on which the table check (CHK) has run.
+    ''' </summary>
+    Public Sub Checked()
+        Fresh()
+        Call New LORVAVEX.MINETRA.Satelites.Garberex.BusinessLayer.CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
+    End Sub
+
     Public Function Query(Sql As String) As DataTable
         Return LORVAVEX.PROCNASA.DataAccess.SqlHelper.ExecuteDatatable(Sql, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString)
     End Function
