@@ -149,6 +149,36 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Property RegimenFiscalReceptor As String
         Public Property UsoCFDI As String
         Public Property DomicilioFical As CLS_DomicilioInfo = New CLS_DomicilioInfo
+        Public ReadOnly Property Calle As String
+            Get
+                Return DomicilioFical.Calle
+            End Get
+        End Property
+        Public ReadOnly Property NoExterior As String
+            Get
+                Return DomicilioFical.noExterior
+            End Get
+        End Property
+        Public ReadOnly Property Municipio As String
+            Get
+                Return DomicilioFical.Municipio
+            End Get
+        End Property
+        Public ReadOnly Property Estado As String
+            Get
+                Return DomicilioFical.Estado
+            End Get
+        End Property
+        Public ReadOnly Property Pais As String
+            Get
+                Return DomicilioFical.Pais
+            End Get
+        End Property
+        Public ReadOnly Property CodigoPostal As String
+            Get
+                Return DomicilioFical.CodigoPostal
+            End Get
+        End Property
     End Class
     Public Class CLS_SerieInfo
         Public Property Id As Integer
@@ -213,8 +243,9 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         Public Shared Sub CoreException_MoverArchivosImportacion_AError(FileName As String, ErrorDirectory As String)
             Dim source = LORVAVEX.PROCNASA.Funciones.mod_path_(MOD_General.gSystemConfig.InputDirectory) & FileName
             If Not File.Exists(source) Then Return
+            ErrorDirectory = LORVAVEX.PROCNASA.Funciones.mod_path_(ErrorDirectory)
             Directory.CreateDirectory(ErrorDirectory)
-            Dim target = LORVAVEX.PROCNASA.Funciones.mod_path_(ErrorDirectory) & FileName
+            Dim target = ErrorDirectory & FileName
             If File.Exists(target) Then File.Delete(target)
             File.Move(source, target)
         End Sub

@@ -42,7 +42,8 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
         End Function
 
         ''' <summary>
-        ''' Saves the operation as a new document of the book; returns its num_doc.
+        ''' Saves the operation as a new document of the book; returns its num_doc. Where the receptor
+        ''' and the operation share a column, the operation's value wins unless it is empty.
         ''' </summary>
         Public Function Save(BookId As Integer, Operacion As CLS_OperacionInfo) As Integer
             Dim book = New CLS_Book().GetBook(BookId)
@@ -50,7 +51,7 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
             Dim values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             For Each field In HeaderFields(Operacion)
                 Dim value = field.Item2.GetValue(field.Item3)
-                If headerColumns.Contains(field.Item1) AndAlso (value IsNot Nothing OrElse Not values.ContainsKey(field.Item1)) Then values(field.Item1) = value
+                If headerColumns.Contains(field.Item1) AndAlso (Not String.IsNullOrEmpty(Convert.ToString(value)) OrElse Not values.ContainsKey(field.Item1)) Then values(field.Item1) = value
             Next
             If Operacion.Sucursal IsNot Nothing Then values("IdSucursal") = Operacion.Sucursal.Id
             Dim numDoc = BookEngine.InsertRow(book.HeaderTableName, values)

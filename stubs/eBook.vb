@@ -303,13 +303,13 @@ End Namespace
 Namespace LORVAVEX.FACTURAK
     Public Module Tablas
         ''' <summary>
-        ''' Registers a book of the template's layout, named dbENC/dbDET with its new id, and
-        ''' builds its tables; returns the id.
+        ''' Registers a book of the template's layout under a new id, its tables named after it (ENC,
+        ''' DET), as the program's own books are, and builds them; returns the id.
         ''' </summary>
         Public Function CreateBook(BookName As String, Description As String, IsForModule As Boolean, Template As CLS_Template, p5 As Boolean, ConnectionString As String) As Integer
             Using connection = Stubs.SqlServer.Open(ConnectionString)
                 Dim id = CInt(Stubs.SqlServer.Run(connection, "SELECT max(cve_bloq) + 1 FROM eBooks", Nothing).Rows(0)(0))
-                Stubs.SqlServer.Run(connection, "INSERT INTO eBooks VALUES (@id, @n, @d, 'dbENC' || @id, 'dbDET' || @id, @m, NULL, @t)",
+                Stubs.SqlServer.Run(connection, "INSERT INTO eBooks VALUES (@id, @n, @d, @n || 'ENC', @n || 'DET', @m, NULL, @t)",
                                     Params("@id", id, "@n", BookName, "@d", Description, "@m", IsForModule, "@t", Template.Id))
                 BookEngine.CreateTables(connection, id)
                 Return id

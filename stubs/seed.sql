@@ -153,14 +153,19 @@ CREATE VIEW vFacturasSeries AS
  SELECT 5, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC5 UNION ALL
  SELECT 6, num_doc, NoDeOrden, Observaciones10, IsGenerated, IsCancelled FROM dbENC6;
 -- The back end's reports: a folio (@FOLIO, the file's folio; @NODEORDEN, confirmation 0 room) invoiced
--- or pre-invoiced in the serie @SERIE; the SAT payment form of a payment description @CLAVE.
+-- or pre-invoiced in the serie @SERIE, or posted to the FG reception book (built by CHK) and put in a
+-- global invoice (ExtraNumerico10) or not yet; the SAT payment form of a payment description @CLAVE.
 INSERT INTO eReports (Id, Name, Description, ReportType, SQLStatement) VALUES
- (66, 'ISFACTURADO', 'Folio del PMS ya facturado', 0, 'SELECT count(*) AS ISFACTURADO FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
+ (66, 'ISFACTURADO', 'Folio del PMS ya facturado', 0, 'SELECT (SELECT count(*) FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
    WHERE s.num_doc > 0 AND s.Series = @SERIE AND f.num_doc > 0 AND ifnull(f.IsGenerated, 0) = 1 AND ifnull(f.IsCancelled, 0) = 0
-   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO'),
- (67, 'ISPREFACTURA', 'Folio del PMS ya en prefacturas', 0, 'SELECT count(*) AS ISPREFACTURA FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
+   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO)
+   + (SELECT count(*) FROM Garberex_FGRecepcionENC WHERE num_doc > 0 AND ifnull(ExtraNumerico10, 0) <> 0
+   AND NoDeOrden = @FOLIO || @NODEORDEN AND Observaciones10 = @FOLIO) AS ISFACTURADO'),
+ (67, 'ISPREFACTURA', 'Folio del PMS ya en prefacturas', 0, 'SELECT (SELECT count(*) FROM vFacturasSeries f JOIN dbENC100 s ON s.BookId = f.BookId
    WHERE s.num_doc > 0 AND s.Series = @SERIE AND f.num_doc > 0 AND ifnull(f.IsGenerated, 0) = 0 AND ifnull(f.IsCancelled, 0) = 0
-   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO'),
+   AND f.NoDeOrden = @FOLIO || @NODEORDEN AND f.Observaciones10 = @FOLIO)
+   + (SELECT count(*) FROM Garberex_FGRecepcionENC WHERE num_doc > 0 AND ifnull(ExtraNumerico10, 0) = 0
+   AND NoDeOrden = @FOLIO || @NODEORDEN AND Observaciones10 = @FOLIO) AS ISPREFACTURA'),
  (10066, 'CLAVESAT', 'Clave SAT de la forma de pago', 0, 'SELECT ClaveSAT AS CLAVESAT FROM FormasPagoPMS WHERE Descripcion = @CLAVE');
 
 -- Re-invoice job: the SAT unit keys (c_ClaveUnidad) with their names (CLS_CFDIClaveUnidadBAL), and the

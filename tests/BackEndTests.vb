@@ -1,17 +1,22 @@
 Imports System.Threading
 Imports LORVAVEX.MINETRA.CoreFoundation.eBook
 Imports LORVAVEX.MINETRA.Satelites.Garberex.BusinessLayer
+Imports LORVAVEX.MINETRA.Satelites.Garberex.DataLayer
 
 ''' <summary>
 ''' BACKEND: hotel folio XML files become pre-invoices through the platform's web back end.
 ''' </summary>
 Public Class BackEndTests
-    Private ReadOnly Entrada As String = Path.Combine(Path.GetTempPath(), "garberex-folios-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Folder As String = TestDatabase.ProgramFolder()
+    Private ReadOnly Entrada As String = Path.Combine(Folder, "Interfaz", "Entrada")
 
+    ''' <summary>
+    ''' A new database; the program runs from its folder, and the folios come from the seed's
+    ''' relative folder Interfaz/Entrada.
+    ''' </summary>
     Public Sub New()
         TestDatabase.Fresh()
         Directory.CreateDirectory(Entrada)
-        BookEngine.Query("update dbENC305 set DirectorioDeEntrada = @d", BookEngine.Params("@d", Entrada))
     End Sub
 
     ''' <summary>
@@ -62,8 +67,9 @@ Public Class BackEndTests
         RunOnePass()
 
         Dim header = Query("select * from dbENC1").Rows.Cast(Of DataRow).Single
-        Assert.Equal({"EDE010101AB1", "Empresa Demo SA de CV", "C0001", "HTL123450204", "HTL", "A1", "01", "PUE"},
-                     {"RFC", "RazonSocial", "ClaveCliente", "NoDeOrden", "Observaciones10", "Observaciones9", "FormaDePago", "MetodoDePago"}.Select(Function(c) header(c).ToString))
+        Assert.Equal({"EDE010101AB1", "Empresa Demo SA de CV", "C0001", "HTL123450204", "HTL", "A1", "01", "PUE", "Reforma", "222", "Cuauhtémoc", "Ciudad de México", "México", "06600"},
+                     {"RFC", "RazonSocial", "ClaveCliente", "NoDeOrden", "Observaciones10", "Observaciones9", "FormaDePago", "MetodoDePago", "Calle", "NoExterior", "Municipio", "Estado", "Pais", "CodigoPostal"}.
+                     Select(Function(c) header(c).ToString))
         Assert.Equal({2000.0, 320.0, 2320.0, 0}, {"TOT_Importe", "IvaCalculado", "TotalAPagar", "IsGenerated"}.Select(Function(c) CDbl(header(c))))
         Assert.Equal({"HAB 2000 320"}, Lines(1))
     End Sub
@@ -82,6 +88,35 @@ Public Class BackEndTests
         Assert.False(invoiced.Exists)
         Assert.True(New FileInfo(preInvoiced.FullName).Exists)
         Assert.Equal(2L, Scalar("select count(*) from dbENC1"))
+    End Sub
+
+    ''' <summary>
+    ''' A general-public folio goes to the FG reception book once, and stays in the folder until a
+    ''' global invoice (FGR) takes it; the next pass then deletes it.
+    ''' </summary>
+    <Fact>
+    Public Sub AGeneralPublicFolioWaitsInTheReceptionBookForItsGlobalInvoice()
+        Dim file = Folio("P1", "XAXX010101000", "55555", "101", {1, 10, "CHARGE", "ROOM CHARGE", "2320.00"}, Cash)
+        RunOnePass()
+        RunOnePass()
+        Dim reception = $"select count(*) from {New BusinessLayer.CLS_Book().GetBook(CLS_RecepcionBAL.BookName).HeaderTableName}"
+        Assert.Equal(1L, Scalar(reception))
+        Assert.True(IO.File.Exists(file.FullName))
+
+        Assert.NotEqual(0, New CLS_RecepcionDAL().GeneraFacturaGlobal("ALL", False, "XAXX010101000"))
+        RunOnePass()
+        Assert.False(IO.File.Exists(file.FullName))
+        Assert.Equal(1L, Scalar(reception))
+    End Sub
+
+    <Fact>
+    Public Sub ABadlyNamedFileIsMovedToTheErrorFolder()
+        Folio("Q1", "EDE010101AB1", "1", "1", {1, 10, "CHARGE", "ROOM CHARGE", "116.00"}).MoveTo(Path.Combine(Entrada, "BAD.xml"))
+        RunOnePass()
+
+        Assert.True(IO.File.Exists(Path.Combine(Folder, "Interfaz", "Salida", "error", "BAD.xml")))
+        Assert.Empty(Directory.GetFiles(Entrada))
+        Assert.DoesNotContain(Directory.GetDirectories(Folder, "*", SearchOption.AllDirectories), Function(d) d.Contains("\"))
     End Sub
 
     <Fact>

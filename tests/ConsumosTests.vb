@@ -7,29 +7,34 @@ Imports LORVAVEX.MINETRA.Satelites.Garberex.DataLayer
 ''' PROCESS CONSUMO: the point-of-sale TXT files (invoices, notes, cancellations, payments).
 ''' </summary>
 Public Class ConsumosTests
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "garberex-consumos-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Folder As String = TestDatabase.ProgramFolder()
+    Private ReadOnly Inbox As String = Path.Combine(Folder, "Interfaz", "Consumos")
     Private ReadOnly Dal As New CLS_ConsumosAYBDAL
 
     ''' <summary>
-    ''' A new database after CHK; the POS files come from Folder\in, are filed under Folder\out,
-    ''' and centres 01, 02 and CXC bill in the series A, AYB and CXC.
+    ''' A new database after CHK, run from the program's folder; the POS files come from the seed's
+    ''' relative folders, Interfaz/Consumos, are filed under Interfaz/Salida, and centres 01, 02 and
+    ''' CXC bill in the series A, AYB and CXC.
     ''' </summary>
     Public Sub New()
         TestDatabase.Checked()
         InitMessageLogTable()
-        Directory.CreateDirectory(Path.Combine(Folder, "in"))
-        BookEngine.Query("UPDATE dbENC305 SET ServidorTCA = @i, DirectorioDeSalida = @o, SerieConsumos = @s",
-                         BookEngine.Params("@i", Path.Combine(Folder, "in"), "@o", Path.Combine(Folder, "out"), "@s", "01-A,02-AYB,CXC-CXC"))
+        Directory.CreateDirectory(Inbox)
+        BookEngine.Query("UPDATE dbENC305 SET SerieConsumos = @s", BookEngine.Params("@s", "01-A,02-AYB,CXC-CXC"))
     End Sub
 
     Private Function Write(Name As String, ParamArray Lines() As String) As FileInfo
-        Dim file = Path.Combine(Folder, "in", Name)
+        Dim file = Path.Combine(Inbox, Name)
         IO.File.WriteAllLines(file, Lines)
         Return New FileInfo(file)
     End Function
 
+    ''' <summary>
+    ''' The file was moved to its month's subfolder, and no folder name holds a backslash.
+    ''' </summary>
     Private Function Filed(Subfolder As String, File As FileInfo) As Boolean
-        Return IO.File.Exists(Path.Combine(Folder, "out", Now.ToString("yyyyMM"), Subfolder, File.Name)) AndAlso Not IO.File.Exists(File.FullName)
+        Return IO.File.Exists(Path.Combine(Folder, "Interfaz", "Salida", Now.ToString("yyyyMM"), Subfolder, File.Name)) AndAlso Not IO.File.Exists(File.FullName) AndAlso
+            Not Directory.GetDirectories(Folder, "*", SearchOption.AllDirectories).Any(Function(d) d.Contains("\"))
     End Function
 
     Private Shared Function Invoice(Cheque As String, Centro As String, Rfc As String) As String()
@@ -92,7 +97,7 @@ Public Class ConsumosTests
         GetType(CLS_BoletosBAL).GetField("RenvovikOnQConfigInfo", flags).SetValue(bal, New LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL().LoadGeneralConfiguracion())
         GetType(CLS_BoletosBAL).GetMethod("ProcessConsumosAYB_TXT", flags).Invoke(bal, Nothing)
 
-        Assert.Equal({"FACT_CXC_1004.txt", "PAGO_01_1005.txt", "PDV_02_1003.txt"}, Directory.GetFiles(Path.Combine(Folder, "in")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
+        Assert.Equal({"FACT_CXC_1004.txt", "PAGO_01_1005.txt", "PDV_02_1003.txt"}, Directory.GetFiles(Inbox).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
         Assert.Equal({"1001", "F1002"}, Query("select NoControl from dbENC1 order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
     End Sub
 

@@ -33,8 +33,8 @@ Public Class RefacturarTests
         Dim doc = New CLS_BasicReportsDAL().GeneraRefactura("5", "6", "0")
 
         Assert.Equal(7, doc)
-        Assert.Equal({"ORD5|-5|1050|168|30|100|1348|RFacturacion|MXN|False"},
-                     Rows("select NoDeOrden, ExtraNumerico8, TOT_Importe, IvaCalculado, ISHImporte, ExtraNumerico1, TotalAPagar, Observaciones9, Moneda, IsGenerated from dbENC6 where num_doc = 7"))
+        Assert.Equal({"ORD5|-5|1050|168|30|100|1348|RFacturacion|MXN|False|G03"},
+                     Rows("select NoDeOrden, ExtraNumerico8, TOT_Importe, IvaCalculado, ISHImporte, ExtraNumerico1, TotalAPagar, Observaciones9, Moneda, IsGenerated, UsoCFDI from dbENC6 where num_doc = 7"))
         ' Each line keeps its own keys; a "VENTA" line of a serie without a label becomes CONSUMO (ALI, keys from the catalogue).
         Assert.Equal({"HOSP|Hospedaje|90111800|E48|Unidad de servicio|928", "EST|Estacionamiento|78111807|H87|Pieza|232", "ALI|CONSUMO - 3344|90101501|E48|Unidad de servicio|58"},
                      Rows("select Codigo, Descripcion, ClaveProdServ, ClaveUnidad, Medida, ValorConIVA from dbDET6 where num_doc = 7 order by IdDet"))

@@ -12,6 +12,17 @@ Public Module TestDatabase
     End Function
 
     ''' <summary>
+    ''' A new folder, with the program in it, as the working directory: the program's folder, which
+    ''' the seed configuration's relative folders (Interfaz/...) are under.
+    ''' </summary>
+    Public Function ProgramFolder() As String
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "garberex-program-" & Guid.NewGuid().ToString("N"))).FullName
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "InterfaseGarberex.exe"), Path.Combine(folder, "InterfaseGarberex.exe"))
+        Environment.CurrentDirectory = folder
+        Return folder
+    End Function
+
+    ''' <summary>
     ''' A new database on which the table check (CHK) has run.
     ''' </summary>
     Public Sub Checked()

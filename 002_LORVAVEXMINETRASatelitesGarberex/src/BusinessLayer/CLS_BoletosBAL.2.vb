@@ -124,7 +124,7 @@ Partial Public Class CLS_BoletosBAL
                 Next
                 Dim PathDirectorioSalida As String = ""
                 'Crear Directorio de Salida Si Existe
-                PathDirectorioSalida = String.Format("{0}BOLETOS\", PROCNASA.Funciones.mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida))
+                PathDirectorioSalida = PROCNASA.Funciones.mod_path_(String.Format("{0}BOLETOS\", PROCNASA.Funciones.mod_path_(RenvovikOnQConfigInfo.DirectorioDeSalida)))
                 If Not IO.Directory.Exists(PathDirectorioSalida) Then
                     IO.Directory.CreateDirectory(PathDirectorioSalida)
                 End If

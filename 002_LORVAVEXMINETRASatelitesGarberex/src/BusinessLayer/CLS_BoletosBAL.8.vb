@@ -355,7 +355,7 @@ Partial Public Class CLS_BoletosBAL
                 ' Folios with no billable lines are not invoiced. The file is moved under the
                 ' output folder, into a _yyyyMM subfolder and then one named after the series.
                 Dim folderName As String = ""
-                folderName = String.Format("{0}{1}\{2}", mod_path_(HamptomOnQConfigInfo.DirectorioDeSalida), Format(Now, "_yyyyMM"), operacion.Serie.Serie & "\")
+                folderName = mod_path_(String.Format("{0}{1}\{2}", mod_path_(HamptomOnQConfigInfo.DirectorioDeSalida), Format(Now, "_yyyyMM"), operacion.Serie.Serie & "\"))
                 If Not Directory.Exists(folderName) Then
                     Directory.CreateDirectory(folderName)
                 End If

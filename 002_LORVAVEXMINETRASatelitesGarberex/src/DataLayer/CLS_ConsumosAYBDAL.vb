@@ -987,6 +987,7 @@ Public Class CLS_ConsumosAYBDAL
                                                                   fecha.Month.ToString("00"),
                                                                   operacionInfo.Serie.Serie + "\")
                     End If
+                    DirTempImportados = Funciones.mod_path_(DirTempImportados)
 
                     If Not IO.Directory.Exists(DirTempImportados) Then
                         IO.Directory.CreateDirectory(DirTempImportados)
@@ -1351,6 +1352,7 @@ Public Class CLS_ConsumosAYBDAL
                                                       Funciones.mod_path_(generalConfigInfo.DirectorioDeSalida),
                                                       FechaMov.Year.ToString("0000"),
                                                       FechaMov.Month.ToString("00"))
+            DirImportados = Funciones.mod_path_(DirImportados)
 
             If Not IO.Directory.Exists(DirImportados) Then
                 IO.Directory.CreateDirectory(DirImportados)
