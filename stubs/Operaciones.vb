@@ -99,8 +99,14 @@ Namespace LORVAVEX.MINETRA.Satelites.Facturak
     Partial Public Class CLS_OperacionBAL
         Public Property ConnectionString As String
 
+        ''' <summary>
+        ''' A new operation (Id 0) is added to the serie's book; one with an Id is written again
+        ''' there under the same num_doc.
+        ''' </summary>
         Public Function Save(Serie As CLS_SerieInfo, Operacion As CLS_OperacionInfo) As Integer
-            Return OperacionStore.Save(Serie.BookId, Operacion)
+            If Operacion.Id = 0 Then Return OperacionStore.Save(Serie.BookId, Operacion)
+            Operacion.BookId = Serie.BookId
+            Return Save(Operacion)
         End Function
 
         ''' <summary>

@@ -125,7 +125,7 @@ Namespace Stubs
                 Return New DataTable
             End If
             Sql = Regex.Replace(Sql, "^\s*(--[^\n]*\n\s*)*", "")
-            m = Regex.Match(Sql, "^CREATE\s+PROCEDURE\s+(\w+)\s*(.*?)\s+AS\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            m = Regex.Match(Sql, "^CREATE\s+PROCEDURE\s+(\w+)[ \t]*([^\n]*?)\s+AS\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             If m.Success Then
                 Return Run(connection, "INSERT INTO sys_procedures (name, params, body) VALUES (@name, @params, @body)",
                            New Dictionary(Of String, Object) From {{"@name", m.Groups(1).Value}, {"@params", m.Groups(2).Value}, {"@body", m.Groups(3).Value}})

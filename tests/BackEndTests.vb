@@ -152,6 +152,11 @@ Public Class BackEndTests
     ''' lines are dropped.
     ''' </summary>
     <Fact>
+    Public Sub AnEmptyNumberIsPostedAsZero()
+        Assert.Equal("0", New CLS_BoletosBAL(True).AddField("ExtraNumerico1", "NUMERO", "").Value)
+    End Sub
+
+    <Fact>
     Public Sub TipoCuentaSplitsTheTaxesOfEachLine()
         ImportOne(Folio("G1", "EDE010101AB1", "1", "1", {1, 10, "CHARGE", "ROOM CHARGE", "1160.00"}, {2, 11, "CHARGE", "SPA", "119.00"}, {3, 12, "CHARGE", "LAUNDRY", "100.00"},
                         {4, 13, "CHARGE", "TAXI", "50.00"}, {5, 14, "CHARGE", "ISH", "30.00"}, {6, 15, "CHARGE", "IVA", "192.00"}, Cash), Sub(c) c.TipoCuenta = 3)

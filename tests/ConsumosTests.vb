@@ -92,29 +92,34 @@ Public Class ConsumosTests
         Write("PDV_02_1003.txt", Invoice("1003", "02", "EDE010101AB1"))
         Write("FACT_CXC_1004.txt", Invoice("1004", "", "EDE010101AB1"))
         Write("PAGO_01_1005.txt", Payment("1001"))
+        Write("LEEME.txt", "Sin centro")
         Dim bal As New CLS_BoletosBAL With {.OnlyConsumos = True, .Centros = "01", .Facturas = True, .Pagos = False}
         Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
         GetType(CLS_BoletosBAL).GetField("RenvovikOnQConfigInfo", flags).SetValue(bal, New LORVAVEX.MINETRA.Satelites.Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL().LoadGeneralConfiguracion())
         GetType(CLS_BoletosBAL).GetMethod("ProcessConsumosAYB_TXT", flags).Invoke(bal, Nothing)
 
-        Assert.Equal({"FACT_CXC_1004.txt", "PAGO_01_1005.txt", "PDV_02_1003.txt"}, Directory.GetFiles(Inbox).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
+        Assert.Equal({"FACT_CXC_1004.txt", "LEEME.txt", "PAGO_01_1005.txt", "PDV_02_1003.txt"}, Directory.GetFiles(Inbox).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
         Assert.Equal({"1001", "F1002"}, Query("select NoControl from dbENC1 order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
     End Sub
 
     <Fact>
     Public Sub AGeneralPublicRfcGivesAPreInvoiceThatALaterInvoiceOfTheChequeStamps()
-        Dal.ImportTXT(Write("PDV_02_7002.txt", Invoice("7002", "02", "XAXX010101000")))
-        Assert.Equal("False", Header("dbENC5", "7002")("IsGenerated").ToString)
+        Dal.ImportTXT(Write("PDV_02_7.txt", Invoice("7", "02", "XAXX010101000")))
+        Assert.Equal("False", Header("dbENC5", "7")("IsGenerated").ToString)
         Assert.Equal(0L, Scalar("select count(*) from Comprobantes"))
 
-        Dal.ImportTXT(Write("PDV_02_7002.txt", Invoice("7002", "02", "EDE010101AB1")))
-        Assert.Equal({"True", "AYB", "EDE010101AB1"}, Values(Header("dbENC5", "7002"), "IsGenerated", "FolioSerie", "RFC"))
+        Dal.ImportTXT(Write("PDV_02_7.txt", Invoice("7", "02", "EDE010101AB1")))
+        Assert.Equal({"True", "AYB", "EDE010101AB1"}, Values(Header("dbENC5", "7"), "IsGenerated", "FolioSerie", "RFC"))
+        ' The pre-invoice itself is stamped, not a copy of it.
+        Assert.Equal(1L, Scalar("select count(*) from dbENC5 where NoControl = '7'"))
     End Sub
 
     <Fact>
     Public Sub TipLinesAreSummedOutOfTheTotals()
+        ' A free line (unit price 0) adds nothing.
         Dal.ImportTXT(Write("FACT_CXC_9002.txt", "FACTURA:9002", "RFC:EDE010101AB1", "RAZON SOCIAL:EMPRESA DEMO SA DE CV",
                             "1|1|X|CONSUMO RESTAURANTE|4001|X|01|2024-03-15|9002|200.00|200.00", "1|1|X|PROPINA MESERO|4001|X|01|2024-03-15|9002|20.00|20.00",
+                            "90101501|X|1|E48|X|CORTESIA|4001|X|01|2024-03-15|9002|0|0|0|X|X|0",
                             "SUBTOTAL:220.00", "IVA:32.00", "TOTAL:252.00"))
 
         Dim row = Header("dbENC2", "9002")

@@ -13,14 +13,15 @@ Public Class FacturaGlobalTests
         AddTicket(1, 501, 116)
         AddTicket(2, 502, 58)
         AddTicket(3, 503, 232)
-        ' The list is cleaned: only items that are numbers count.
-        Dim id = New CLS_BoletosDAL().GeneraFacturaGlobal("1, x3,2 ,abc")
+        Query("update Garberex_BoletosENC set IsFacturado = 99 where num_doc = 3")
+        ' The list is cleaned: only items that are numbers count. Ticket 3 is already billed.
+        Dim id = New CLS_BoletosDAL().GeneraFacturaGlobal("1, x3,2 ,abc,3")
         Dim header = Query($"select * from dbENC4 where num_doc = {id}").Rows(0)
         ' ImporteaPagar carries the IVA: 116 at 16% is 100 + 16.
         Assert.Equal({150D, 24D, 174D}, {CDec(header("TOT_Importe")), CDec(header("IvaCalculado")), CDec(header("TotalAPagar"))})
         Assert.Equal("XAXX010101000", header("RFC"))
         Assert.Equal({"100|16|501", "50|8|502"}, Query($"select Importe || '|' || IvaImporteDET || '|' || ExtraNumericoDET10 from dbDET4 where num_doc = {id} order by IdDet").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
-        Assert.Equal({CDec(id), CDec(id), 0D}, Query("select IsFacturado from Garberex_BoletosENC order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
+        Assert.Equal({CDec(id), CDec(id), 99D}, Query("select IsFacturado from Garberex_BoletosENC order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
     End Sub
 
     <Fact>
@@ -65,6 +66,17 @@ Public Class FacturaGlobalTests
         Assert.Equal({CDec(id), CDec(id)}, Query($"select ExtraNumerico10 from {fg} where RFC = 'XAXX010101000'").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
         Assert.True(IsDBNull(Scalar($"select ExtraNumerico10 from {fg} where RFC = 'XEXX010101000'")))
         Assert.Equal(0, dal.GeneraFacturaGlobal("ALL", False, "XAXX010101000"))
+
+        ' A list keeps the invoice of a folio already billed; an order number with no digits gives
+        ' the line 0, and a numeric one stays whole.
+        Query($"insert into {fg} (num_doc, NoDeOrden, RFC, TOT_Importe, TotalAPagar, FormaDePago, Moneda, numIVA) values (4, '', 'XAXX010101000', 100, 116, '01', 'MXN', 16), (5, '2002', 'XAXX010101000', 100, 116, '01', 'MXN', 16)")
+        Dim listed = dal.GeneraFacturaGlobal("1,4,5", False, "")
+        Assert.Equal({CDec(id), CDec(listed), CDec(listed)}, Query($"select ExtraNumerico10 from {fg} where num_doc in (1, 4, 5) order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
+        Assert.Equal({0D, 2002D}, Query($"select ExtraNumericoDET10 from dbDET3 where num_doc = {listed} order by IdDet").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
+        ' The general-public report marks a folio whose order number stands on a line of the stamped invoice, and leaves it out.
+        Query($"insert into {fg} (num_doc, NoDeOrden, RFC, TOT_Importe, TotalAPagar) values (6, 'H1002', 'XAXX010101000', 500, 595)")
+        Assert.Equal({"3"}, Query("EXEC Garberex_spFacturasPG").Rows.Cast(Of DataRow).Select(Function(r) r("num_doc").ToString).ToArray)
+        Assert.Equal(CDec(id), CDec(Scalar($"select ExtraNumerico10 from {fg} where num_doc = 6")))
     End Sub
 
     <Fact>
@@ -76,5 +88,17 @@ Public Class FacturaGlobalTests
         Dim id = New CLS_ConsumosAYBDAL().GeneraFacturaGlobal("ALL", config, "REST-AYB")
         Assert.Equal({"200", "32", "20"}, Query($"select TOT_Importe, IvaCalculado, ExtraNumerico1 from dbENC5 where num_doc = {id}").Rows(0).ItemArray.Select(Function(v) v.ToString).ToArray)
         Assert.Equal({$"{id}|5", "0|0"}, Query("select IsFacturado || '|' || BookID from Garberex_ConsumosENC order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString).ToArray)
+        ' A list keeps the invoice of a check already billed.
+        Query("insert into Garberex_ConsumosENC (num_doc, IdCheque, CentroConsumo, Turno, Sub_Total, Impuesto, ImporteaPagar, Propina, Fecha, IsFacturado, BookID) values (3, 9003, 'REST', '1', 116, 16, 116, 0, '2026-12-15', 0, 0)")
+        Dim listed = New CLS_ConsumosAYBDAL().GeneraFacturaGlobal("1,3", config, "REST-AYB")
+        Assert.Equal({CDec(id), CDec(listed)}, Query("select IsFacturado from Garberex_ConsumosENC where num_doc in (1, 3) order by num_doc").Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub FgbAndFgcReportAPreInvoiceThatFails()
+        TestDatabase.Checked()
+        Assert.ThrowsAny(Of Exception)(Sub() Call New CLS_BoletosBAL(False).GeneraFacturaGlobal("abc"))
+        Query("update dbENC305 set SerieConsumos = NULL")
+        Assert.ThrowsAny(Of Exception)(Sub() Call New CLS_ConsumosAYBBAL().GeneraFacturaGlobal("ALL", True))
     End Sub
 End Class

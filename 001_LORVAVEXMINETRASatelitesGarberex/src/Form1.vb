@@ -7,7 +7,7 @@ Public Class Form1
    ''' a 32-bit process.
    ''' </summary>
    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-    Dim Con As New OleDbConnection()
+    Using Con As New OleDbConnection()
     'Guarda la cadena de Conexión
     Dim StrCone As New StringBuilder("")
     'Elegimos el provedor que nos interese
@@ -29,5 +29,6 @@ Public Class Form1
         DataGridView1.DataSource = dataProp
         ' The grid shows the first table the adapter filled.
         DataGridView1.DataMember = dataProp.Tables(0).TableName
+    End Using
     End Sub
 End Class

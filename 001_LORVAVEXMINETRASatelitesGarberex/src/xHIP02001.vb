@@ -25,7 +25,7 @@ Public Class xHIP02001
     End Sub
 
     Private Sub xHIP02001_Disposed(sender As Object, e As System.EventArgs) Handles Me.Disposed
-        If Not m_Thread Is Nothing AndAlso m_Thread.ThreadState = ThreadState.Running Then
+        If Not m_Thread Is Nothing AndAlso m_Thread.IsAlive Then
             Try
                 m_Thread.Abort()
             Catch ex As ThreadAbortException
@@ -36,9 +36,9 @@ Public Class xHIP02001
     Private Sub xHIP02001_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If MessageBox.Show("¿Desea salir de la Interfase?", "Seleccione una opción",
                             MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-            ' Only a Running thread is aborted; as a background thread it does not keep the
-            ' process alive.
-            If Not m_Thread Is Nothing AndAlso m_Thread.ThreadState = ThreadState.Running Then
+            ' A live thread, running or sleeping between passes, is aborted; as a background
+            ' thread it does not keep the process alive.
+            If Not m_Thread Is Nothing AndAlso m_Thread.IsAlive Then
                 Try
                     m_Thread.Abort()
                 Catch ex As ThreadAbortException

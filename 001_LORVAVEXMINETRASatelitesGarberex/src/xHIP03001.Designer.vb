@@ -118,7 +118,7 @@ Partial Class xHIP03001
         'SaveFileDialog1
         '
         Me.SaveFileDialog1.DefaultExt = "txt"
-        Me.SaveFileDialog1.Filter = "*.txt|"
+        Me.SaveFileDialog1.Filter = "*.txt|*.txt"
         '
         'xHIP03001
         '

@@ -179,15 +179,15 @@ Namespace Classes
         End Sub
 
         ''' <summary>
-        ''' Errors are shown as a message and not rethrown, so a failed delete does not end the
-        ''' process.
+        ''' Errors are shown as a message, with their cause, and not rethrown, so a failed delete does
+        ''' not end the process.
         ''' </summary>
         Private Sub EliminaFacturaGlobalRecepcion()
             Try
                 Dim ObjBAL As New BusinessLayer.CLS_RecepcionBAL
                 ObjBAL.EliminarFacturaGlobal(Me.ParameterList(0))
             Catch ex As Exception
-                MsgBox("Registros no seleccionados")
+                MsgBox($"Registros no seleccionados: {ex.Message}")
             End Try
         End Sub
 
@@ -196,7 +196,7 @@ Namespace Classes
                 Dim ObjBAL As New BusinessLayer.CLS_ConsumosAYBBAL
                 ObjBAL.EliminarFacturaGlobal(Me.ParameterList(0))
             Catch ex As Exception
-                MsgBox("Registros no seleccionados")
+                MsgBox($"Registros no seleccionados: {ex.Message}")
             End Try
         End Sub
         Private Sub EliminaFacturaGlobalBoletos()
@@ -204,7 +204,7 @@ Namespace Classes
                 Dim ObjBAL As New BusinessLayer.CLS_BoletosBAL(False)
                 ObjBAL.EliminarFacturaGlobal(Me.ParameterList(0))
             Catch ex As Exception
-                MsgBox("Registros no seleccionados")
+                MsgBox($"Registros no seleccionados: {ex.Message}")
             End Try
         End Sub
 

@@ -64,7 +64,8 @@ Partial Public Class CLS_BoletosBAL
                     ' The header row is recognised by its first field, in any letter case.
                     If Not (ListColumns(0).ToUpper = "IDBOLETO") Then
                         'Comprobar que el Boleto no tenga FM y que el Boleto Pervivdo no este Cancelado en el Sistema
-                        If ListColumns(5).ToString.Trim <> "" And ListColumns(13).ToString.Trim = "" And ListColumns(10).ToString.Trim <> "0" Then
+                        ' A line with fewer than fourteen fields, such as a blank one, is skipped.
+                        If ListColumns.Length > 13 AndAlso (ListColumns(5).ToString.Trim <> "" And ListColumns(13).ToString.Trim = "" And ListColumns(10).ToString.Trim <> "0") Then
                             Try
                                 Boletos = GetEntityObject(ListColumns(0))
                                 Boletos.IdBoleto = ListColumns(0)
@@ -100,7 +101,7 @@ Partial Public Class CLS_BoletosBAL
                                 'Sello no debe cargar como tal proviene de Isla si no mas bien que lo haga el pensionado
                                 Boletos.IdSello = 0
                                 Boletos.Tarifa = IIf(ListColumns(8).ToString.Trim <> "", ListColumns(8), 0)
-                                Boletos.Descuento = IIf(ListColumns(8).ToString.Trim <> "", ListColumns(8), 0)
+                                Boletos.Descuento = IIf(ListColumns(9).ToString.Trim <> "", ListColumns(9), 0)
                                 Boletos.ImporteaPagar = IIf(ListColumns(10).ToString.Trim <> "", ListColumns(10), 0)
                                 ' This overwrites the 1 set earlier, so tickets are always saved
                                 ' with status 0.
@@ -326,9 +327,9 @@ Partial Public Class CLS_BoletosBAL
                     vNewCentro = vCentro(2)
                 ElseIf vCentro(0).ToUpper = "FACT" Then
                     vNewCentro = "CXC"
-                ElseIf vCentro(0).ToUpper = "NOTA" And vCentro(1).ToUpper = "CXC" Then
+                ElseIf vCentro(0).ToUpper = "NOTA" AndAlso vCentro(1).ToUpper = "CXC" Then
                     vNewCentro = "CXC"
-                ElseIf vCentro(0).ToUpper = "CANCELACION" And vCentro(1).ToUpper = "FACT" Then
+                ElseIf vCentro(0).ToUpper = "CANCELACION" AndAlso vCentro(1).ToUpper = "FACT" Then
                     vNewCentro = "CXC"
                 End If
                 If (Centros = "") Or (Array.IndexOf(arrCentros, vNewCentro) >= 0) Then

@@ -172,20 +172,20 @@ Partial Public Class CLS_BoletosBAL
                 ' Tax and exempt lines add to the pre-invoice totals and never become detail
                 ' lines.
                 If strIdentificacion = "ISH" Then
-                    Prefactura.ISHImporte += sImporte
+                    Prefactura.ISHImporte += dImporte
                 ElseIf strIdentificacion = "IVA" Then
                     'no hace nada ya que los totales si se timbran
                 ElseIf strIdentificacion = "EXE" Or strIdentificacion = "EXES" Then
-                    Prefactura.ExtraNumerico1 += sImporte
+                    Prefactura.ExtraNumerico1 += dImporte
                 ElseIf strIdentificacion = "EXE1" Or strIdentificacion = "EXES1" Then
-                    Prefactura.ExtraNumerico3 += sImporte
+                    Prefactura.ExtraNumerico3 += dImporte
                 ElseIf strIdentificacion = "ISH" Or strIdentificacion = "IVA" Or strIdentificacion = "EXE" Or strIdentificacion = "EXES" Or strIdentificacion = "TOTAL" Then
                     'no hace nada ya que los totales si se timbran
                 Else
                     Dim Detalle As New Facturak.CLS_OperacionDetalleInfo
                     Detalle.Cantidad = 1
                     Detalle.Identificacion = strCodigoProducto(0)("clave").ToString
-                    Detalle.ValorUnitario = sImporte
+                    Detalle.ValorUnitario = dImporte
                     Detalle.Descripcion = strCodigoProducto(0)("descripcion").ToString
                     Detalle.Observaciones = Fecha
                     Detalle.ExtraNumerico1 = If(IsDBNull(strCodigoProducto(0)("GeneraISH").ToString), "0", If(String.IsNullOrEmpty(strCodigoProducto(0)("GeneraISH").ToString), "0", strCodigoProducto(0)("GeneraISH").ToString))
@@ -196,13 +196,13 @@ Partial Public Class CLS_BoletosBAL
                     Detalle.ClaveUnidad = IIf(Not IsDBNull(strCodigoProducto(0)("ClaveUnidad")), strCodigoProducto(0)("ClaveUnidad").ToString.Trim, "E48")
                     ' Type 0 and any unknown type post the amount as is with no VAT.
                     If intTipoCuenta = 0 Then
-                        Detalle.Importe = sImporte
+                        Detalle.Importe = dImporte
                         Detalle.IvaPorciento = 0
                         Detalle.IvaImporte = 0
                     ElseIf intTipoCuenta = 1 Then
                         ' Amount includes VAT and is backed out and rounded: 116 at TasaIva 16
                         ' gives Importe 100.00 and IvaImporte 16.
-                        Detalle.Importe = Math.Round(sImporte / (1 + (Prefactura.TasaIva / 100)), 2)
+                        Detalle.Importe = Math.Round(dImporte / (1 + (Prefactura.TasaIva / 100)), 2)
                         Detalle.ValorUnitario = Detalle.Importe
                         Detalle.IvaPorciento = Prefactura.TasaIva
                         Detalle.IvaImporte = Detalle.Importe * (Prefactura.TasaIva / 100)
@@ -212,7 +212,7 @@ Partial Public Class CLS_BoletosBAL
                         ' and 3 gives Importe 100, 16 to TotalIva and 3 to ExtraNumerico1. This
                         ' split is not rounded, and ExtraNumerico1 also holds the EXE/EXES
                         ' amounts.
-                        Detalle.Importe = sImporte / (1 + (Prefactura.TasaIva / 100) + (Prefactura.ExtraNumerico2 / 100))
+                        Detalle.Importe = dImporte / (1 + (Prefactura.TasaIva / 100) + (Prefactura.ExtraNumerico2 / 100))
                         Detalle.ValorUnitario = Detalle.Importe
                         Prefactura.TotalIva += Detalle.Importe * (Prefactura.TasaIva / 100)
                         Prefactura.ExtraNumerico1 += Detalle.Importe * (Prefactura.ExtraNumerico2 / 100)
@@ -222,13 +222,13 @@ Partial Public Class CLS_BoletosBAL
                     ElseIf intTipoCuenta = 3 Then
                         ' Amount is net and VAT is added on top: 100 at 16 gives IvaImporte 16 and
                         ' Importe stays 100.
-                        Detalle.Importe = sImporte
+                        Detalle.Importe = dImporte
                         Detalle.ValorUnitario = Detalle.Importe
                         Detalle.IvaPorciento = Prefactura.TasaIva
                         Detalle.IvaImporte = Detalle.Importe * (Prefactura.TasaIva / 100)
                         Prefactura.TotalIva += Detalle.IvaImporte
                     Else
-                        Detalle.Importe = sImporte
+                        Detalle.Importe = dImporte
                         Detalle.IvaPorciento = 0
                         Detalle.IvaImporte = 0
                     End If
@@ -249,9 +249,9 @@ Partial Public Class CLS_BoletosBAL
                 Dim Detalle As New Facturak.CLS_OperacionDetalleInfo
                 Detalle.Cantidad = 1
                 Detalle.Identificacion = ""
-                Detalle.ValorUnitario = sImporte
+                Detalle.ValorUnitario = dImporte
                 Detalle.Descripcion = sConcepto
-                Detalle.Importe = sImporte
+                Detalle.Importe = dImporte
                 Detalle.Observaciones = Fecha
                 Detalle.ExtraNumerico1 = 0
                 Detalle.Unidades = "NO APLICA"
@@ -259,7 +259,7 @@ Partial Public Class CLS_BoletosBAL
                 Detalle.IvaImporte = 0
                 If Not IsRefoundCashConcept(Detalle.Identificacion) Then
                     Prefactura.Detalle.Add(Detalle)
-                    Prefactura.Subtotal += sImporte
+                    Prefactura.Subtotal += dImporte
                 End If
             End If
         Catch ex As Exception

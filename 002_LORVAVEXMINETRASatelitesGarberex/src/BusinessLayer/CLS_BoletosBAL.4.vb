@@ -67,7 +67,7 @@ Partial Public Class CLS_BoletosBAL
                 Case "NUMERO"
                     ' The text is parsed with Convert.ToDecimal, so the decimal separator follows
                     ' the current culture.
-                    createfield.Value = CStr(IIf(String.IsNullOrEmpty(value), 0, Convert.ToDecimal(value)))
+                    createfield.Value = CStr(If(String.IsNullOrEmpty(value), 0D, Convert.ToDecimal(value)))
                 Case "SINO"
                     ' Stored as 1 when the value equals "True", otherwise 0.
                     createfield.Value = CStr(IIf(String.IsNullOrEmpty(value), 0, IIf(value = "True", 1, 0)))
@@ -79,8 +79,8 @@ Partial Public Class CLS_BoletosBAL
             ' A type other than the four handled here returns the field with Value left unset.
             Return createfield
         Catch ex As Exception
-            ' On a conversion error a message box is shown and the function returns Nothing.
-            MsgBox(ex.Message)
+            ' A conversion error goes to the caller, which leaves that field out.
+            Throw
         End Try
     End Function
 

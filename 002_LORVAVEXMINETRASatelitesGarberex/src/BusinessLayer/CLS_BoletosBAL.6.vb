@@ -89,9 +89,9 @@ Namespace BusinessLayer
 
 
             Catch ex As Exception
-
+                ' A failed call goes to the caller, so it is not taken for a missing book.
+                Throw
             End Try
-            ' 0 means either no matching book or a failed call; the two are not told apart.
             Return 0
         End Function
 

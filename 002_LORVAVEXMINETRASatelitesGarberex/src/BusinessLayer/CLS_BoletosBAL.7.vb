@@ -138,10 +138,12 @@ Namespace BusinessLayer
                                         detail_det.fields_det.Add(AddField(ValorDato_, "NUMERO", Convert.ToDecimal(ValorDato)))
                                     Case "boolean"
                                         detail_det.fields_det.Add(AddField(ValorDato_, "SINO", ValorDato))
+                                    ' Object-typed and other unlisted detail properties add no field;
+                                    ' their name goes to the log file.
                                     Case "object"
-                                        MsgBox(prop.Name.ToLower)
+                                        CLS_EventLog.AppendToLogFile(prop.Name.ToLower)
                                     Case Else
-                                        MsgBox(prop.Name.ToLower)
+                                        CLS_EventLog.AppendToLogFile(prop.Name.ToLower)
                                 End Select
                             End If
                         Catch ex As Exception

@@ -296,9 +296,9 @@ Partial Public Class CLS_BoletosBAL
 
                 Dim serieInfo = New CLS_SerieInfo
                 Dim serie As String
-                ' Direct-bill folios take SerieCXC and the rest take Serie.
+                ' Direct-bill folios take SerieCXC (Serie when it is empty) and the rest take Serie.
                 If (pago) Then
-                    serie = IIf(Not IsDBNull(HamptomOnQConfigInfo.SerieCXC.ToString()), HamptomOnQConfigInfo.SerieCXC.ToString(), IIf(Not IsDBNull(HamptomOnQConfigInfo.Serie.ToString()), HamptomOnQConfigInfo.Serie.ToString(), ""))
+                    serie = IIf(Not String.IsNullOrEmpty(HamptomOnQConfigInfo.SerieCXC), HamptomOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(HamptomOnQConfigInfo.Serie), HamptomOnQConfigInfo.Serie, ""))
                 Else
                     serie = IIf(Not IsDBNull(HamptomOnQConfigInfo.Serie.ToString()), HamptomOnQConfigInfo.Serie.ToString(), "")
                 End If

@@ -62,9 +62,9 @@ Partial Public Class CLS_BoletosBAL
                     'Obtenemos la serie a facturar
                     Dim serieStr As String
                     If IsCXC Then
-                        ' Direct-bill folios are looked up under SerieCXC and all others under
-                        ' Serie.
-                        serieStr = String.Format("{0}", IIf(Not IsDBNull(RenvovikOnQConfigInfo.SerieCXC.ToString), RenvovikOnQConfigInfo.SerieCXC.ToString, IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, "")))
+                        ' Direct-bill folios are looked up under SerieCXC (Serie when it is
+                        ' empty) and all others under Serie.
+                        serieStr = String.Format("{0}", IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, "")))
                     Else
                         serieStr = String.Format("{0}", IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, ""))
                     End If
@@ -162,7 +162,7 @@ Partial Public Class CLS_BoletosBAL
                     If IsCXC Then
                         ' The result of IIf is an Object assigned to a String. No String.Format is
                         ' applied here, unlike the invoiced check.
-                        serieStr = IIf(Not IsDBNull(RenvovikOnQConfigInfo.SerieCXC.ToString), RenvovikOnQConfigInfo.SerieCXC.ToString, IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, ""))
+                        serieStr = IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, ""))
                     Else
                         serieStr = IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, "")
                     End If
@@ -230,7 +230,7 @@ Partial Public Class CLS_BoletosBAL
             ' A null series is treated as empty, and single quotes are doubled so the value stays
             ' a literal inside the filter.
             response = Await BE.GetBookRowsAsync(dataTable.Rows(0)("cve_bloq"), String.Format("Series = '{0}'", If(serieStr, "").Replace("'", "''")))
-            Dim bookId As Decimal = Convert.ToDecimal(response(0)("BookId").ToString())
+            Dim bookId As Decimal = If(response.Count > 0, Convert.ToDecimal(response(0)("BookId").ToString()), 0)
 
             Dim dtSerie As DataTable = JsonConvert.DeserializeObject(Of DataTable)(response.ToString())
 

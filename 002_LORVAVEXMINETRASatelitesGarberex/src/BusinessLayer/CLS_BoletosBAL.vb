@@ -567,7 +567,7 @@ Namespace BusinessLayer
         Public Function GetBoletosParadox(ByVal Path As String) As DataSet
 
             Dim myDAL As New CLS_BoletosDAL()
-            Return myDAL.GetBoletosParadox("")
+            Return myDAL.GetBoletosParadox(Path)
 
         End Function
 
@@ -768,7 +768,7 @@ Namespace BusinessLayer
                 End If
 
             Catch ex As Exception
-
+                Throw New Exception(ex.Message)
             End Try
 
         End Sub

@@ -449,8 +449,8 @@ Public Class CLS_ConsumosAYBBAL
 
             End If
 
-        Catch
-
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
 
     End Sub

@@ -227,9 +227,9 @@ Namespace BusinessLayer
         End Function
 
         ''' <summary>
-        ''' Returns True after every row is processed, or Nothing when an error escapes the
-        ''' per-invoice handling. Rows without e-mail, and invoices that cannot be loaded, are
-        ''' skipped.
+        ''' Returns True after every row is processed, or Nothing, after logging it, when an error
+        ''' escapes the per-invoice handling. Rows without e-mail, and invoices that cannot be
+        ''' loaded, are skipped.
         ''' </summary>
         Public Function SendInvoice()
             Try
@@ -301,7 +301,7 @@ Namespace BusinessLayer
 
                 Return True
             Catch ex As Exception
-
+                SetNewMensaje("Error al Enviar Facturas: " & ex.Message, Garberex.EntityObjects.CLS_BitacoraINFO.eTipoMensaje.MsgError, True, True)
             End Try
             Return Nothing
         End Function

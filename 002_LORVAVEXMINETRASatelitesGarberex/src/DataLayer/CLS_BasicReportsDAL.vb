@@ -75,8 +75,10 @@ Namespace DataLayer
                 l_InfoSQL = l_InfoSQL.Replace("DB_DET", InfoBook.DetailTableName)
                 l_InfoSQL = l_InfoSQL.Replace("IDBOOK", OInfoSerie.BookId.ToString)
                 ' Replace is case-sensitive and hits every occurrence, including inside longer
-                ' words, so the template's tokens must not appear elsewhere in its text. "SERIE"
-                ' is replaced by the book's header table name.
+                ' words, so the template's tokens must not appear elsewhere in its text. The
+                ' folios query goes in at the "--FacturasEmitidas" marker first, and "SERIE" is
+                ' replaced by the book's header table name.
+                l_Statement = l_Statement.Replace("--FacturasEmitidas", l_InfoSQL)
                 l_Statement = l_Statement.Replace("Garberex_FGRecepcionENC", HeaderTableName)
                 l_Statement = l_Statement.Replace("SPNAME", spFacturasPublicoGeneral)
                 l_Statement = l_Statement.Replace("SERIE", InfoBook.HeaderTableName)

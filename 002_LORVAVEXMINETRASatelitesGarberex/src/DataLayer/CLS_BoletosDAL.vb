@@ -150,26 +150,28 @@ Namespace DataLayer
         End Function
 
         Function GetBoletosParadox(ByVal Path As String) As DataSet
-            Dim ObjConnection As New OleDb.OleDbConnection
-            Dim ConnectionString As New StringBuilder("")
-            Path = "M:\pasce\datos\"
-            ConnectionString.Append("Provider=Microsoft.Jet.OLEDB.4.0;")
-            ConnectionString.Append("Extended Properties=Paradox 5.x;")
-            ConnectionString.Append("Data Source=" & Path & ";")
-            ObjConnection.ConnectionString = ConnectionString.ToString
-            ObjConnection.Open()
+            Using ObjConnection As New OleDb.OleDbConnection
+                Dim ConnectionString As New StringBuilder("")
+                ' Without a folder from the caller, the tickets are read from the default one.
+                If String.IsNullOrEmpty(Path) Then Path = "M:\pasce\datos\"
+                ConnectionString.Append("Provider=Microsoft.Jet.OLEDB.4.0;")
+                ConnectionString.Append("Extended Properties=Paradox 5.x;")
+                ConnectionString.Append("Data Source=" & Path & ";")
+                ObjConnection.ConnectionString = ConnectionString.ToString
+                ObjConnection.Open()
 
-            Dim ObjCommand As New OleDb.OleDbCommand
-            ObjCommand.Connection = ObjConnection
-            ' Only tickets with idpensionado 0, idboletostatus 4 and a positive ImportePorCobrar
-            ' are read.
-            ObjCommand.CommandText = "SELECT * FROM Boleto where idpensionado = 0 and idboletostatus = 4 and ImportePorCobrar > 0;"
+                Dim ObjCommand As New OleDb.OleDbCommand
+                ObjCommand.Connection = ObjConnection
+                ' Only tickets with idpensionado 0, idboletostatus 4 and a positive ImportePorCobrar
+                ' are read.
+                ObjCommand.CommandText = "SELECT * FROM Boleto where idpensionado = 0 and idboletostatus = 4 and ImportePorCobrar > 0;"
 
-            Dim daControl As New OleDb.OleDbDataAdapter(ObjCommand)
-            Dim ds As New DataSet()
+                Dim daControl As New OleDb.OleDbDataAdapter(ObjCommand)
+                Dim ds As New DataSet()
 
-            daControl.Fill(ds)
-            Return ds
+                daControl.Fill(ds)
+                Return ds
+            End Using
         End Function
 
         ''' <summary>
@@ -486,7 +488,7 @@ Namespace DataLayer
                     ' flag.
                     Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc > 0 and isnull(isfacturado,0) = 0", Libro.HeaderTableName, Id.ToString)
                 Else
-                    Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc in ({2})", Libro.HeaderTableName, Id.ToString, LimpiaFolios(Folios))
+                    Select_Cmd = String.Format("update {0} set isfacturado = {1} where num_doc in ({2}) and isnull(isfacturado,0) = 0", Libro.HeaderTableName, Id.ToString, LimpiaFolios(Folios))
                 End If
                 PROCNASA.DataAccess.SqlHelper.ExecuteNonQuery(Select_Cmd, PROCNASA.GLOBAL.CONFIG.SystemConnectionString, 30)
                 ' Only the "ALL" path builds the CFDI, prints it and sends it; a folio list ends

@@ -279,7 +279,7 @@ Public Class CLS_ConsumosAYBDAL
             If Folios = "ALL" Then
                 sqlCmd = String.Format("update {0} set isfacturado = {1}, bookID = {3} where num_doc > 0 and isfacturado = 0 {2}", bookInfo.HeaderTableName, idOperacion.ToString(), sCentroConsumo, serieInfo.BookId.ToString())
             Else
-                sqlCmd = String.Format("update {0} set isfacturado = {1}, bookID = {4} where num_doc in ({2}) {3}", bookInfo.HeaderTableName, idOperacion.ToString(), Folios, sCentroConsumo, serieInfo.BookId.ToString())
+                sqlCmd = String.Format("update {0} set isfacturado = {1}, bookID = {4} where num_doc in ({2}) and isfacturado = 0 {3}", bookInfo.HeaderTableName, idOperacion.ToString(), Folios, sCentroConsumo, serieInfo.BookId.ToString())
             End If
             DataAccess.SqlHelper.ExecuteNonQuery(sqlCmd, [GLOBAL].CONFIG.SystemConnectionString, 30)
 
@@ -318,6 +318,7 @@ Public Class CLS_ConsumosAYBDAL
 
                 If res > 0 Then
                     sqlCmd = String.Format("update {0} set isgenerated = 1 where num_doc = {1}", operacionWork.BookName, idOperacion.ToString())
+                    DataAccess.SqlHelper.ExecuteNonQuery(sqlCmd, [GLOBAL].CONFIG.SystemConnectionString, 30)
                 End If
             End If
             'El cheque incluye Bebidas, Alimentos, Tips 
@@ -429,8 +430,8 @@ Public Class CLS_ConsumosAYBDAL
                     res = comprobanteBAL.CancelaComprobante(comprobante:=comprobanteInfo, cancelReason:="02")
 
                 Catch ex As Exception
-                    SetNewMensaje($"{ex.Message}", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
-                    res = 1
+                    SetNewMensaje($"{ex.Message}", CLS_BitacoraINFO.eTipoMensaje.MsgError, Interfase)
+                    res = 0
                 End Try
 
                 If res > 0 Then
@@ -536,6 +537,7 @@ Public Class CLS_ConsumosAYBDAL
                 Dim totalImporte As Double = 0.0
 
                 'importo comprobante
+                Try
                 If Not txtFacturas Is Nothing Then
                     Dim operacionDetalleInfo As CLS_OperacionDetalleInfo
 
@@ -851,9 +853,11 @@ Public Class CLS_ConsumosAYBDAL
                                                 operacionDetalleInfo.Observaciones3 = GetStringValue(lineaArray, 8) 'CAJA
                                                 operacionDetalleInfo.Observaciones4 = GetStringValue(lineaArray, 9) 'FECHA LLEGADA
                                                 operacionDetalleInfo.Observaciones5 = GetStringValue(lineaArray, 10) 'NUMERO DE CHEQUE
-                                                Dim nCantidad As Decimal = Math.Round(operacionDetalleInfo.Importe / operacionDetalleInfo.ValorUnitario, 0)
-                                                If operacionDetalleInfo.Cantidad <> nCantidad Then
-                                                    operacionDetalleInfo.Cantidad = nCantidad
+                                                If operacionDetalleInfo.ValorUnitario <> 0 Then
+                                                    Dim nCantidad As Decimal = Math.Round(operacionDetalleInfo.Importe / operacionDetalleInfo.ValorUnitario, 0)
+                                                    If operacionDetalleInfo.Cantidad <> nCantidad Then
+                                                        operacionDetalleInfo.Cantidad = nCantidad
+                                                    End If
                                                 End If
                                             End If
 
@@ -932,6 +936,9 @@ Public Class CLS_ConsumosAYBDAL
                     txtFacturas.Close()
                     txtFacturas.Dispose()
                 End If
+                Finally
+                    txtFacturas.Dispose()
+                End Try
 
                     Dim serieConsumos As String() = generalConfigInfo.SerieConsumos.Split(",")
                     Dim vcxc As String()
@@ -1025,6 +1032,7 @@ Public Class CLS_ConsumosAYBDAL
                             ElseIf Not IsNothing(operacionInfoDB) AndAlso (operacionInfoDB.Id > 0 And Not operacionInfoDB.IsCancelled) Then
                                 'Si existe pero no está generada
                                 SetNewMensaje($"Consumo {operacionInfoDB.NumeroControl.ToString()} ya existe como prefactura", CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase)
+                                operacionInfo.Id = operacionInfoDB.Id
                                 Dim idOperacion = operacionBal.Save(serieInfo, operacionInfo)
                                 operacionInfo.Id = idOperacion
                                 If generalConfigInfo.RFCPublicoGral.ToString.ToUpper.IndexOf(operacionInfo.Receptor.Rfc.ToString.ToUpper) < 0 Then
@@ -1038,7 +1046,7 @@ Public Class CLS_ConsumosAYBDAL
                                 If generalConfigInfo.RFCPublicoGral.ToString.ToUpper.IndexOf(operacionInfo.Receptor.Rfc.ToString.ToUpper) < 0 Then
                                     GeneraFactura(operacionInfo, serieInfo, generalConfigInfo, Interfase:=True)
                                 Else
-                                    If operacionInfo.NumeroControl.Substring(0, 2) = "FG" Then
+                                    If Left(operacionInfo.NumeroControl, 2) = "FG" Then
                                         'Si es agrupación la marco como generada
                                         GeneraFactura(operacionInfo, serieInfo, generalConfigInfo, Interfase:=True)
                                     End If
@@ -1346,6 +1354,7 @@ Public Class CLS_ConsumosAYBDAL
             Console.WriteLine(sMsgTXT)
             Throw New Exception(sMsgTXT)
         Finally
+            If txtPagos IsNot Nothing Then txtPagos.Dispose()
             Dim FechaMov As Date = Now
             Dim DirImportados As String = ""
             DirImportados = String.Format("{0}{1}{2}\PAGOS\",
@@ -1397,7 +1406,7 @@ Public Class CLS_ConsumosAYBDAL
         End Try
     End Function
     Public Function IsFacturado(ByVal Consumo As String, ByVal Serie As String) As Boolean
-        If Consumo.Substring(0, 2) = "FG" Then
+        If Left(Consumo, 2) = "FG" Then
             Return False
         End If
         Dim dt As DataTable = Nothing

@@ -167,14 +167,15 @@ Namespace DataLayer
                     End If
                     Dim InfoDetail As New CLS_OperacionDetalleInfo
                     InfoDetail.Descripcion = "Venta"
-                    Dim iPos As Integer = 1
+                    Dim iPos As Integer = 0
                     ' Skips leading characters until the rest of NumeroOrden is numeric. For
-                    ' "AB123", index 1 gives "B123" (not numeric) and index 2 gives "123". This
+                    ' "AB123", index 1 gives "B123" (not numeric) and index 2 gives "123"; "123"
+                    ' stays whole, and an empty number or one with no numeric suffix gives 0. This
                     ' suffix is what IsFacturado later matches against ExtraNumericoDET10.
-                    While Not IsNumeric(InfoOpeFG.NumeroOrden.Trim.Substring(iPos))
+                    While iPos < InfoOpeFG.NumeroOrden.Trim.Length AndAlso Not IsNumeric(InfoOpeFG.NumeroOrden.Trim.Substring(iPos))
                         iPos += 1
                     End While
-                    InfoDetail.ExtraNumerico10 = If(String.IsNullOrEmpty(InfoOpeFG.NumeroOrden.Trim), "0", InfoOpeFG.NumeroOrden.Trim.Substring(iPos))
+                    InfoDetail.ExtraNumerico10 = If(iPos >= InfoOpeFG.NumeroOrden.Trim.Length, "0", InfoOpeFG.NumeroOrden.Trim.Substring(iPos))
                     InfoDetail.ExtraNumerico2 = InfoOpeFG.ExtraNumerico1
                     InfoDetail.ExtraNumerico3 = InfoOpeFG.ISHImporte
                     InfoDetail.ExtraNumerico4 = InfoOpeFG.IvaRetenido
@@ -226,7 +227,7 @@ Namespace DataLayer
                     ' again.
                     sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc > 0 and isnull(extranumerico10,0) = 0 and RFC = '{2}'", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlTexto(RFC))
                 Else
-                    sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc in ({2})", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlNumeros(Folios))
+                    sCmd = String.Format("update {0} set extranumerico10 = {1} where num_doc in ({2}) and isnull(extranumerico10,0) = 0", objBookInfo.HeaderTableName, GeneraFacturaGlobal.ToString, SqlNumeros(Folios))
                 End If
                 PROCNASA.DataAccess.SqlHelper.ExecuteNonQuery(sCmd, PROCNASA.GLOBAL.CONFIG.SystemConnectionString, 30)
                 If Folios = "ALL" Then
@@ -320,7 +321,7 @@ Namespace DataLayer
                             End If
                         Next
                         If ContienePagoConPaymentCard Then
-                            ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.SerieCXC.ToString), RenvovikOnQConfigInfo.SerieCXC.ToString, IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1))))
+                            ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
                         Else
                             ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
                         End If
@@ -363,7 +364,7 @@ Namespace DataLayer
                 SetNewMensaje("SourceError", EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, True, True)
                 Dim Bitacora As New CoreFoundation.Estuder.BusinessLayer.CLS_Bitacora
                 Bitacora.PushBitacora(PROCNASA.GLOBAL.gUsuario.ID, CoreFoundation.Estuder.EntityObjects.CLS_BitacoraInfo.eType.Error, Mensaje)
-                PROCNASA.BusinessLayer.CLS_EventLog.WriteToEventLog(Mensaje, "InterfazXMLOnQ", EventLogEntryType.Information, "Application")
+                PROCNASA.BusinessLayer.CLS_EventLog.WriteToEventLog(Mensaje, "InterfazXMLOnQ", EventLogEntryType.Error, "Application")
                 Throw New Exception(ex.Message)
             End Try
         End Function 'IsFacturado
@@ -405,7 +406,7 @@ Namespace DataLayer
                         End If
                     Next
                     If ContienePagoConPaymentCard Then
-                        ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.SerieCXC.ToString), RenvovikOnQConfigInfo.SerieCXC.ToString, IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1))))
+                        ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
                     Else
                         ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
                     End If
