@@ -92,7 +92,6 @@ Namespace BusinessLayer
                 ' A failed call goes to the caller, so it is not taken for a missing book.
                 Throw
             End Try
-            Return 0
         End Function
 
 
