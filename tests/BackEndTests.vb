@@ -36,18 +36,21 @@ Public Class BackEndTests
 
     ''' <summary>
     ''' One pass of the window's processing thread in back-end mode, after CHK: it ends when the
-    ''' thread sleeps before the next pass.
+    ''' thread has slept for a second of its five-second pause before the next pass (a shorter wait,
+    ''' on a lock, is still the pass), and the thread has stopped before the test goes on.
     ''' </summary>
     Private Shared Sub RunOnePass()
         Call New CLS_Chk_InterfaseGarberexBAL().ExecuteAssemblyBookStructure()
         Dim bal As New CLS_BoletosBAL(True) With {.BackEnd = True}
         Dim worker As New Thread(AddressOf bal.Process) With {.IsBackground = True}
         worker.Start()
-        Dim deadline = Now.AddSeconds(30)
+        Dim deadline = Now.AddSeconds(30), asleep = 0
         Do
             Thread.Sleep(100)
-        Loop Until (worker.ThreadState And ThreadState.WaitSleepJoin) <> 0 OrElse Now > deadline
+            asleep = If((worker.ThreadState And ThreadState.WaitSleepJoin) <> 0, asleep + 1, 0)
+        Loop Until asleep = 10 OrElse Now > deadline
         worker.Abort()
+        worker.Join()
     End Sub
 
     Private Shared Function ImportOne(File As FileInfo, Optional Configure As Action(Of LORVAVEX.MINETRA.Satelites.Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo) = Nothing) As Boolean
@@ -146,16 +149,16 @@ Public Class BackEndTests
         Assert.Equal({"PPD", "99"}, Query("select MetodoDePago, FormaDePago from dbENC2").Rows(0).ItemArray.Select(Function(v) v.ToString))
     End Sub
 
-    ''' <summary>
-    ''' TipoCuenta 1 takes the VAT out of the amount, 2 the VAT and ExtraNumerico2 (the
-    ''' configuration's TipoCuenta), 3 adds the VAT, 0 has none; ISH adds to the header's ISH and IVA
-    ''' lines are dropped.
-    ''' </summary>
     <Fact>
     Public Sub AnEmptyNumberIsPostedAsZero()
         Assert.Equal("0", New CLS_BoletosBAL(True).AddField("ExtraNumerico1", "NUMERO", "").Value)
     End Sub
 
+    ''' <summary>
+    ''' TipoCuenta 1 takes the VAT out of the amount, 2 the VAT and ExtraNumerico2 (the
+    ''' configuration's TipoCuenta), 3 adds the VAT, 0 has none; ISH adds to the header's ISH and IVA
+    ''' lines are dropped.
+    ''' </summary>
     <Fact>
     Public Sub TipoCuentaSplitsTheTaxesOfEachLine()
         ImportOne(Folio("G1", "EDE010101AB1", "1", "1", {1, 10, "CHARGE", "ROOM CHARGE", "1160.00"}, {2, 11, "CHARGE", "SPA", "119.00"}, {3, 12, "CHARGE", "LAUNDRY", "100.00"},
