@@ -1,5 +1,5 @@
 ' Stand-in for the maker's CoreFoundation framework (eBook books engine, Estuder log, Common data
-' layer, licence client): compile-level members that the job issues make do their work.
+' layer, licence client): compile-level members that the jobs make do their work.
 Namespace LORVAVEX.MINETRA.CoreFoundation.Chk_Net.BusinessLayer
     ''' <summary>
     ''' The licence service: its stand-in always refuses.

@@ -1,6 +1,6 @@
 ' Stand-in for the Facturak invoicing library (operations, series, branches, CFDI comprobantes,
-' payments, the hotel folio interface configuration): compile-level members that the job issues
-' make do their work.
+' payments, the hotel folio interface configuration): compile-level members that the jobs make do
+' their work.
 Namespace LORVAVEX.MINETRA.Satelites.Facturak
     Public Class CLS_AddendaInfo
     End Class

@@ -1,5 +1,5 @@
-' Stand-in for the PROCNASA framework library (global configuration and user, sign-in, SQL Server
-' helper, event log, path helpers) and its book-creation module LORVAVEX.FACTURAK.Tablas.
+' Stand-in for the PROCNASA framework library (global configuration and user, sign-in, event log,
+' path helpers).
 Namespace LORVAVEX.PROCNASA
     Public Class CLS_ConfigInfo
         ''' <summary>

@@ -120,7 +120,7 @@ CREATE TABLE Comprobantes (Id INTEGER PRIMARY KEY, ComprobanteBookId INTEGER, Fo
     OperationBookId INTEGER, OperationId INTEGER, Moneda NVARCHAR(10));
 CREATE TABLE Addendas (Rfc NVARCHAR(20) COLLATE NOCASE, Descripcion NVARCHAR(100));
 
--- BACKEND (issue 9): what the platform's web back end serves to the hotel folio import.
+-- BACKEND: what the platform's web back end serves to the hotel folio import.
 -- The customers book (BackEndCore.EntityTypes.Customer = 103), with the columns the import reads.
 INSERT INTO eBooks (cve_bloq, des_bloq, Description, HeaderTableName, DetailTableName, IsForModule, ModuleName) VALUES
  (103, 'Clientes', 'Clientes', 'dbENC103', 'dbDET103', 0, 'Facturak');
@@ -195,5 +195,5 @@ INSERT INTO Monedas VALUES ('MXN', 'Peso mexicano', 2), ('USD', 'Dólar american
 CREATE TABLE ConfiguracionGeneral (CFDVersion INTEGER, IdGuardataProject INTEGER, IsAutomaticSending2Guardata BIT);
 INSERT INTO ConfiguracionGeneral VALUES (3, 0, 0);
 
--- Issue 7 (PROCESS): the platform's activity log (Estuder CLS_Bitacora).
+-- PROCESS: the platform's activity log (Estuder CLS_Bitacora).
 CREATE TABLE Bitacora (Id INTEGER PRIMARY KEY, IdUsuario INTEGER, Tipo INTEGER, Mensaje TEXT, Fecha DATETIME);
