@@ -47,7 +47,6 @@ Public Module MOD_Interfase
                 NewRow("Fecha") = FormatDateTime(Now, DateFormat.GeneralDate)
                 dtMENSAJES.Rows.Add(NewRow)
                 MOD_Interfase.IdRow = dtMENSAJES.Rows.Count - 1
-                NewRow = dtMENSAJES.Rows(IdRow)
             End If
 
             If bitacora Then oBitacoraBal.PushBitacora(Tipo, Mensaje)

@@ -22,7 +22,6 @@ Partial Public Class CLS_BoletosBAL
     Public Async Function IsFacturadoAsync(FileInfo As IO.FileInfo, RenvovikOnQConfigInfo As CLS_GalbedexOnQInfo) As Task(Of Boolean)
         Dim DT_Header As DataTable = Nothing
         Dim DT_Folio As DataTable = Nothing
-        Dim blValue As Boolean = False
 
         ' The file name is split on underscores and the sixth part (index 5) is used as the folio.
         ' A name with fewer than six parts makes nameSplit(5) throw inside the Try, which sends
@@ -31,12 +30,11 @@ Partial Public Class CLS_BoletosBAL
 
         Try
             If FileInfo IsNot Nothing AndAlso FileInfo.Length > 0 Then
-                Dim InvoiceFile As IO.FileInfo = New IO.FileInfo(FileInfo.FullName)
                 Dim ds As New DataSet
 
                 ' InferTypedSchema infers column types from the data, and each repeated XML
                 ' element becomes a table named after it.
-                ds.ReadXml(InvoiceFile.FullName, XmlReadMode.InferTypedSchema)
+                ds.ReadXml(FileInfo.FullName, XmlReadMode.InferTypedSchema)
                 If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                     DT_Header = ds.Tables("EFACTURA_HEADER")
                     DT_Folio = ds.Tables("TRANS")
@@ -99,7 +97,7 @@ Partial Public Class CLS_BoletosBAL
             End If
             ' Reached only when the file is empty or the XML yields no tables, so the answer is
             ' "not invoiced".
-            Return blValue
+            Return False
         Catch ex As Exception
             Dim coreEx As Exception = ex
             Dim msgInfo As String = String.Format("ErrorImportacion: {0}: {1}", FileInfo.Name, coreEx.Message)
@@ -116,7 +114,6 @@ Partial Public Class CLS_BoletosBAL
             _bitacora.PushBitacora(gUsuario.ID, CLS_BitacoraInfo.eType.EstadoCuenta, msgInfo)
             CLS_EventLog.WriteToEventLog(msgInfo, "InterfazXMLOnQ", EventLogEntryType.Information, "Application")
 
-            Dim msg As String = String.Format("CLS_BoletosBAL.IsFacturado: {0}", coreEx.Message)
             ' Only the message reaches the caller, as a plain Exception.
             Throw New Exception(coreEx.Message)
         End Try
@@ -130,16 +127,14 @@ Partial Public Class CLS_BoletosBAL
     Public Async Function IsPrefacturaAsync(FileInfo As IO.FileInfo, RenvovikOnQConfigInfo As CLS_GalbedexOnQInfo) As Task(Of Boolean)
         Dim DT_Header As DataTable = Nothing
         Dim DT_Folio As DataTable = Nothing
-        Dim blValue As Boolean = False
 
         Dim nameSplit As String() = FileInfo.Name.Split("_"c)
 
         Try
             If FileInfo IsNot Nothing AndAlso FileInfo.Length > 0 Then
-                Dim InvoiceFile As IO.FileInfo = New IO.FileInfo(FileInfo.FullName)
                 Dim ds As New DataSet
 
-                ds.ReadXml(InvoiceFile.FullName, XmlReadMode.InferTypedSchema)
+                ds.ReadXml(FileInfo.FullName, XmlReadMode.InferTypedSchema)
                 If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                     DT_Header = ds.Tables("EFACTURA_HEADER")
                     DT_Folio = ds.Tables("TRANS")
@@ -193,7 +188,7 @@ Partial Public Class CLS_BoletosBAL
                     Return prefacturaCount > 0
                 End If
             End If
-            Return blValue
+            Return False
         Catch ex As Exception
             Dim coreEx As Exception = ex
             Dim msgInfo As String = String.Format("ErrorImportacion: {0}: {1}", FileInfo.Name, coreEx.Message)
@@ -208,7 +203,6 @@ Partial Public Class CLS_BoletosBAL
             _bitacora.PushBitacora(gUsuario.ID, CLS_BitacoraInfo.eType.EstadoCuenta, msgInfo)
             CLS_EventLog.WriteToEventLog(msgInfo, "InterfazXMLOnQ", EventLogEntryType.Information, "Application")
 
-            Dim msg As String = String.Format("CLS_BoletosBAL.IsPrefactura: {0}", coreEx.Message)
             Throw New Exception(coreEx.Message)
         End Try
 

@@ -27,10 +27,8 @@ Partial Public Class CLS_BoletosBAL
         Dim pago = False
 
         Try
-            Dim xmlFile As System.IO.FileInfo
             Dim itemsXML As String()
             Dim operacion As CLS_OperacionInfo
-            Dim ex As Exception
             Dim response As DataTable
             Dim responseCString As Object
             Dim fechaInicial As DateTime
@@ -40,10 +38,8 @@ Partial Public Class CLS_BoletosBAL
             If fileInfo IsNot Nothing Then
                 If fileInfo.Length > 0 Then
                     'Cargar el archivo XML
-                    xmlFile = New System.IO.FileInfo(fileInfo.FullName)
-
                     Dim ds As New DataSet
-                    ds.ReadXml(xmlFile.FullName, XmlReadMode.InferTypedSchema)
+                    ds.ReadXml(fileInfo.FullName, XmlReadMode.InferTypedSchema)
                     If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                         dtHeader = ds.Tables("EFACTURA_HEADER")
                         dtTrans = ds.Tables("TRANS")
@@ -56,7 +52,7 @@ Partial Public Class CLS_BoletosBAL
             End If
             ' Parts 5 and 6 (zero-based) are used below. A name with fewer than seven
             ' underscore-separated parts throws, and the import returns False.
-            itemsXML = fileInfo.Name.Split(CChar("_"))
+            itemsXML = fileInfo.Name.Split("_"c)
             CLS_EventLog.AppendToLogFile("creando prefactura")
             operacion = New CLS_OperacionInfo
             operacion.FechaFactura = Now()
@@ -74,11 +70,10 @@ Partial Public Class CLS_BoletosBAL
                 ' missing. The Catch turns that failure into the default RFC.
                 operacion.Receptor.Rfc = IIf(dtHeader.Columns.Contains("RFC"), dtHeader.Rows(0)("RFC"), "XAXX010101000")
             Catch ex1 As Exception
-                ex = ex1
                 operacion.Receptor.Rfc = "XAXX010101000"
             End Try
             ' Keeps part 6 up to its first dot, dropping the extension.
-            operacion.Observaciones9 = itemsXML(6).Split(CChar("."))(0)
+            operacion.Observaciones9 = itemsXML(6).Split("."c)(0)
 
             If dtHeader.Columns.Contains("guest_email") Then
                 operacion.Receptor.Email = dtHeader.Rows(0)("guest_email").ToString.Trim()
@@ -324,9 +319,7 @@ Partial Public Class CLS_BoletosBAL
 
                 ' FormaPago receives the payment-method code worked out from the PAYMNT rows.
                 ' MetodoPago is then reset from the direct-bill flag and the chosen series.
-                Dim temp As String = operacion.FormaPago
-                Dim temp2 As String = operacion.MetodoPago
-                operacion.FormaPago = temp2
+                operacion.FormaPago = operacion.MetodoPago
                 If pago Then
                     operacion.MetodoPago = "PPD"
                 Else

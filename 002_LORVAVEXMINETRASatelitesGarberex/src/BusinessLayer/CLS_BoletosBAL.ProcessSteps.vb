@@ -8,7 +8,6 @@ Partial Public Class CLS_BoletosBAL
     Private RenvovikOnQConfigInfo As Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo
     Private Sub ProcessBoletos()
         Try
-            Dim Cont_Boletos As Integer = 0 'Iniciar Cnt Boletos
             Dim vPathImportarBoletos As String
             ' A blank SerieBoletos turns off ticket import without any message.
             If String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieBoletos) Then
@@ -210,7 +209,6 @@ Partial Public Class CLS_BoletosBAL
             If IsNothing(RenvovikOnQConfigInfo.ServidorTCA) Then
                 Exit Sub
             End If
-            Dim Cont_Ventas As Integer = 0 'Iniciar Cnt Boletos
             Dim dtVentas As New DataTable
             Dim Venta As New CLS_ConsumosAYBInfo
             dtVentas = GetConsumosAYB(RenvovikOnQConfigInfo)

@@ -60,8 +60,7 @@ Namespace BusinessLayer
                 End If
 
             Catch ex As Exception
-                Dim exs As New Exception(String.Format("CLS_BoletosDAL.GetBookStructure: {0}", ex.Message), ex)
-                Throw exs
+                Throw New Exception(String.Format("CLS_BoletosDAL.GetBookStructure: {0}", ex.Message), ex)
             End Try
         End Sub
 

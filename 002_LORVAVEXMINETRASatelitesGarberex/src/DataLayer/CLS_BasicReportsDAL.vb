@@ -334,8 +334,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, Nothing)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -372,8 +370,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, Nothing)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -410,8 +406,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, Nothing)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -446,8 +440,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, Nothing)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -492,8 +484,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, l_Questions)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -545,8 +535,6 @@ Namespace DataLayer
                     l_Result = l_DAL.Save(InfoReport, l_Questions)
                     If .Id > 0 Then
                         l_Result = .Id
-                    Else
-                        l_Result = l_Result
                     End If
                 End With
             End If
@@ -564,7 +552,7 @@ Namespace DataLayer
                         l_InfoComprobante = OBalCfd.GetComprobanteByBookIdNum_Doc(l_RowCFDI.Item("Comprobanteid"), l_RowCFDI.Item("ComprobanteBookid"))
                         Dim l_InfoStatus = CLS_ComprobanteBAL.GetCfdiStatus(l_InfoComprobante.EmisorRFC, l_InfoComprobante.ReceptorRfc, l_InfoComprobante.Total, l_InfoComprobante.UUID)
                         If Not l_InfoStatus Is Nothing AndAlso l_InfoStatus.EsCancelable = CLS_ComprobanteInfo.eEsCancelable.NoSeCancela.ToString Then
-                            MessageBox.Show(String.Format($"La Factura no se puede Refacturar ya que es un CFDI no Cancelable.", vbCrLf), "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                            MessageBox.Show("La Factura no se puede Refacturar ya que es un CFDI no Cancelable.", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                             Return 0
                         End If
                     Next
@@ -852,7 +840,6 @@ Namespace DataLayer
                 l_Message = $"CLS_BasicReportsDAL.GeneraRefactura: {ex.Message}"
                 Console.WriteLine(l_Message)
                 Throw New Exception(l_Message)
-            Finally
             End Try
         End Function
 

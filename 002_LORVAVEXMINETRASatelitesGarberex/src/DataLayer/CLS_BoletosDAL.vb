@@ -78,7 +78,6 @@ Namespace DataLayer
         Public Function Insert(ByVal EntityObject As CLS_BoletosInfo) As Integer
             Try
                 If EntityObject IsNot Nothing Then
-                    Dim Current As CLS_BoletosInfo = EntityObject
                     Dim ListFieldValuesHeader As New List(Of CLS_FieldValues)
                     With EntityObject
                         ListFieldValuesHeader.Add(New CLS_FieldValues("IdBoleto", .IdBoleto, ModEnums.FieldType.NumericType))
@@ -116,7 +115,6 @@ Namespace DataLayer
         Public Function Update(ByVal EntityObject As CLS_BoletosInfo) As Integer
             Try
                 If EntityObject IsNot Nothing Then
-                    Dim Current As CLS_BoletosInfo = EntityObject
                     Dim ListFieldValuesHeader As New List(Of CLS_FieldValues)
                     With EntityObject
                         ListFieldValuesHeader.Add(New CLS_FieldValues("num_doc", .Id, ModEnums.FieldType.NumericType))
@@ -138,7 +136,7 @@ Namespace DataLayer
                         ListFieldValuesHeader.Add(New CLS_FieldValues("FechaSalidaReal", .FechaSalidaReal, ModEnums.FieldType.DateType))
                         ListFieldValuesHeader.Add(New CLS_FieldValues("IsFacturado", .IsFacturado, ModEnums.FieldType.NumericType))
                     End With
-                    Return UpdateinBook(BookName, ListFieldValuesHeader, Nothing, Current.Id, PROCNASA.GLOBAL.CONFIG.SystemConnectionString)
+                    Return UpdateinBook(BookName, ListFieldValuesHeader, Nothing, EntityObject.Id, PROCNASA.GLOBAL.CONFIG.SystemConnectionString)
                 Else
                     Throw New Exception("No recibí el parámetro de Departamento.")
                 End If
@@ -208,7 +206,6 @@ Namespace DataLayer
         ''' </summary>
         Public Function GetBoletosCSV(ByVal FileInfo As System.IO.FileInfo) As DataTable
             Dim CSVFilePath As String = FileInfo.FullName
-            Dim cnString As String = "Driver={Microsoft Access Text Driver (*.txt, *.csv)};Dbq=C:\WsheNet\LORVAVEX\abcNorteIN;"
             Dim cn As Odbc.OdbcConnection = Nothing
             Dim da As Odbc.OdbcDataAdapter = Nothing
             Try
@@ -474,7 +471,7 @@ Namespace DataLayer
                     Operation.MesesSAT = "0" & Date.Now.Month.ToString
                 End If
                 Operation.Receptor.RegimenFiscalReceptor = "616"
-                Operation.AnioSAT = CInt(Date.Now.Year.ToString)
+                Operation.AnioSAT = Date.Now.Year.ToString
                 Operation.ExportacionSAT = "01"
 
                 Dim Bal As New CLS_OperacionBAL With {.ConnectionString = PROCNASA.GLOBAL.CONFIG.SystemConnectionString}

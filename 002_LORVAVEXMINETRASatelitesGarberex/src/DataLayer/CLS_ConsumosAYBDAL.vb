@@ -1277,7 +1277,6 @@ Public Class CLS_ConsumosAYBDAL
                             doctoRelacionado.TipoCambioDR = 1
                         End If
                         doctoRelacionado.MetodoDePagoDR = Operacion.MetodoPago ' PPD
-                        doctoRelacionado.NumParcialidad = doctoRelacionado.NumParcialidad
 
                         ImportePagado = ImportePagado + CDbl(doctoRelacionado.ImpPagado)
                         If String.IsNullOrEmpty(RFCComprador) Then RFCComprador = Operacion.Receptor.Email

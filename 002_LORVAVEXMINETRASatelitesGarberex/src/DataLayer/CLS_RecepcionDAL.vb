@@ -294,10 +294,8 @@ Namespace DataLayer
             Dim StrNameInfo() As String = FileInfo.Name.Split("_")
             Try
                 If Not FileInfo Is Nothing AndAlso FileInfo.Length > 0 Then
-                    Dim TmpFileInfo As System.IO.FileInfo = New System.IO.FileInfo(FileInfo.FullName)
-
                     Dim _dataSet As DataSet = New DataSet()
-                    _dataSet.ReadXml(TmpFileInfo.FullName, XmlReadMode.InferTypedSchema)
+                    _dataSet.ReadXml(FileInfo.FullName, XmlReadMode.InferTypedSchema)
 
                     If Not _dataSet Is Nothing AndAlso _dataSet.Tables.Count > 0 Then
                         _dtHeader = _dataSet.Tables("EFACTURA_HEADER")
@@ -380,10 +378,8 @@ Namespace DataLayer
             Dim _IsFacturado As Boolean = False
             Dim StrNameInfo() As String = FileInfo.Name.Split("_")
             If Not FileInfo Is Nothing AndAlso FileInfo.Length > 0 Then
-                Dim TmpFileInfo As System.IO.FileInfo = New System.IO.FileInfo(FileInfo.FullName)
-
                 Dim _dataSet As DataSet = New DataSet()
-                _dataSet.ReadXml(TmpFileInfo.FullName, XmlReadMode.InferTypedSchema)
+                _dataSet.ReadXml(FileInfo.FullName, XmlReadMode.InferTypedSchema)
 
                 If Not _dataSet Is Nothing AndAlso _dataSet.Tables.Count > 0 Then
                     _dtHeader = _dataSet.Tables("EFACTURA_HEADER")
