@@ -142,11 +142,11 @@ Partial Public Class CLS_BoletosBAL
                         Continue For
                     End If
 
-                    Dim Preventura As Boolean = Await IsPrefacturaAsync(Fi, RenvovikOnQConfigInfo)
+                    Dim Prefacturado As Boolean = Await IsPrefacturaAsync(Fi, RenvovikOnQConfigInfo)
 
                     ' Pre-invoiced bills are left in the folder, so they are checked again on
                     ' every pass.
-                    If Preventura Then
+                    If Prefacturado Then
                         Continue For
                     End If
 

@@ -186,12 +186,12 @@ Partial Public Class CLS_BoletosBAL
                 Dim removeXML As New IO.FileInfo(OBJFiles)
                 Dim XML As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
                 SetNewMensaje(String.Format("Importando archvo {0}", removeXML.Name), CLS_BitacoraINFO.eTipoMensaje.Informacion, True, True)
-                Dim staticBAL As New CLS_RecepcionBAL
+                Dim recepcionBAL As New CLS_RecepcionBAL
                 'Save XML For XML
-                If staticBAL.IsFacturado(removeXML, RenvovikOnQConfigInfo) Then
+                If recepcionBAL.IsFacturado(removeXML, RenvovikOnQConfigInfo) Then
                     SetNewMensaje(String.Format("Archvo {0} ya se ha Facturado.", removeXML.Name), CLS_BitacoraINFO.eTipoMensaje.YaFacturado, True, True)
                     IO.File.Delete(removeXML.FullName)
-                ElseIf staticBAL.IsPrefactura(removeXML, RenvovikOnQConfigInfo) Then
+                ElseIf recepcionBAL.IsPrefactura(removeXML, RenvovikOnQConfigInfo) Then
                     SetNewMensaje(String.Format("Archvo {0} ya esta en prefacturas.", removeXML.Name), CLS_BitacoraINFO.eTipoMensaje.YaFacturado, True, True)
                     IO.File.Delete(removeXML.FullName)
                 Else
@@ -331,18 +331,18 @@ Partial Public Class CLS_BoletosBAL
                     vNewCentro = "CXC"
                 End If
                 If (Centros = "") Or (Array.IndexOf(arrCentros, vNewCentro) >= 0) Then
-                    Dim XML As New CLS_ConsumosAYBBAL
+                    Dim consumosBAL As New CLS_ConsumosAYBBAL
                     ' Payment files are imported only when Pagos is set and all other files only
                     ' when Facturas is set. Files not imported stay in the input directory.
                     If EsPago Then
                         If Pagos Then
                             SetNewMensaje(String.Format("Importando archvo {0}", removeTXT.Name), CLS_BitacoraINFO.eTipoMensaje.Informacion, True, True)
-                            XML.ImportPagoTXT(removeTXT, True)
+                            consumosBAL.ImportPagoTXT(removeTXT, True)
                         End If
                     Else
                         If Facturas Then
                             SetNewMensaje(String.Format("Importando archvo {0}", removeTXT.Name), CLS_BitacoraINFO.eTipoMensaje.Informacion, True, True)
-                            XML.ImportTXT(removeTXT, True)
+                            consumosBAL.ImportTXT(removeTXT, True)
                         End If
                     End If
                 End If
@@ -359,20 +359,20 @@ Partial Public Class CLS_BoletosBAL
         Dim HoraComparar As DateTime = DateTime.Parse(RenvovikOnQConfigInfo.HoraGeneraFG)
         'SaberSiTerminoLaMañana 
         If TimeNow.Hour = HoraComparar.Hour And TimeNow.Minute = HoraComparar.Minute Then
-            Dim facturaBAL As New CLS_RecepcionDAL
-            Dim BoletosBAL As New CLS_BoletosDAL
+            Dim recepcionDAL As New CLS_RecepcionDAL
+            Dim boletosDAL As New CLS_BoletosDAL
             Dim ConsumosBAL As New CLS_ConsumosAYBBAL
             If Not FG_Generada Then
                 FG_Generada = True
                 Dim ArrRFCP As String() = RenvovikOnQConfigInfo.RFCPublicoGral.Split(","c)
                 Dim MaxRFC As Integer = ArrRFCP.Length - 1
-                ' One facturaBAL global invoice per RFC in the comma-separated list, so "A,B"
+                ' One reception global invoice per RFC in the comma-separated list, so "A,B"
                 ' gives two calls. An empty setting still gives one call with an empty RFC.
                 For I = 0 To MaxRFC
-                    facturaBAL.GeneraFacturaGlobal("ALL", False, ArrRFCP(I))
+                    recepcionDAL.GeneraFacturaGlobal("ALL", False, ArrRFCP(I))
                 Next
                 ' The parking global invoice is generated once, not once per RFC.
-                BoletosBAL.GeneraFacturaGlobal("ALL", True)
+                boletosDAL.GeneraFacturaGlobal("ALL", True)
                 ClearMessageTable()
             End If
         Else
@@ -381,8 +381,8 @@ Partial Public Class CLS_BoletosBAL
     End Sub
     Private Sub ProcessPendientesxEnviar()
         Try
-            Dim FA_BOL_BAL As New CLS_RecepcionBAL
-            FA_BOL_BAL.SendInvoice()
+            Dim recepcionBAL As New CLS_RecepcionBAL
+            recepcionBAL.SendInvoice()
         Catch ex As Exception
             Dim mensaje As String = String.Format("CLS_BoletosBAL.ProcessPendientesxEnviar: {0}", ex.Message)
             Throw New Exception(mensaje)

@@ -8,7 +8,7 @@ Namespace BusinessLayer
     Partial Public Class CLS_BoletosBAL
         Implements IBoletosInterfase
 
-        Public Async Function SaveAsync(Serie As CLS_SerieInfo, Prefctura As CLS_OperacionInfo) As Task(Of Boolean)
+        Public Async Function SaveAsync(Serie As CLS_SerieInfo, Prefactura As CLS_OperacionInfo) As Task(Of Boolean)
             Dim createRow_ As New CLS_CreateRow.CreateRow()
             Dim booking_ As New CLS_CreateRow.Bookrowinfo()
 
@@ -19,12 +19,12 @@ Namespace BusinessLayer
                 Dim ValorDato As String = ""
                 Dim ValorDato_ As String = ""
                 ' Field order follows GetProperties, which does not promise declaration order.
-                For Each prop As Reflection.PropertyInfo In Prefctura.GetType.GetProperties()
+                For Each prop As Reflection.PropertyInfo In Prefactura.GetType.GetProperties()
                     Try
                         ' A property that returns Nothing makes ToString throw here; the inner
                         ' Catch then skips just that property, as it does for any failed
                         ' conversion below, and the row is still sent.
-                        ValorDato = prop.GetValue(Prefctura, Nothing).ToString
+                        ValorDato = prop.GetValue(Prefactura, Nothing).ToString
                         If ValorDato <> "" Then
                             ValorDato_ = FieldName_Enc(prop.Name.ToLower)
                             ' The header invoice date is never sent, even when set.
@@ -71,9 +71,9 @@ Namespace BusinessLayer
                 ValorDato = ""
                 ' A Nothing Receptor or Detalle throws outside the per-property Try, so SaveAsync
                 ' logs it and returns False.
-                For Each prop2 As Reflection.PropertyInfo In Prefctura.Receptor.GetType.GetProperties()
+                For Each prop2 As Reflection.PropertyInfo In Prefactura.Receptor.GetType.GetProperties()
                     Try
-                        ValorDato = prop2.GetValue(Prefctura.Receptor, Nothing).ToString
+                        ValorDato = prop2.GetValue(Prefactura.Receptor, Nothing).ToString
 
                         ' Unlike the header loop, any value whose text holds either zero-date
                         ' pattern is dropped before the type is checked, string properties
@@ -109,7 +109,7 @@ Namespace BusinessLayer
                 'recorrer detalle
                 Dim details_det As New List(Of CLS_CreateRow.Details)
                 Dim po As Integer = 0
-                For Each detail As CLS_OperacionDetalleInfo In Prefctura.Detalle
+                For Each detail As CLS_OperacionDetalleInfo In Prefactura.Detalle
                     Dim detail_det As New CLS_CreateRow.Details
 
                     ' Detail ids run 1, 2, 3 in the order of Detalle; a detail with no usable
@@ -159,7 +159,7 @@ Namespace BusinessLayer
 
                 createRow_.bookrowinfo = booking_
                 createRow_.action = "CREATEROW"
-                createRow_.bookid = Prefctura.BookId
+                createRow_.bookid = Prefactura.BookId
                 createRow_.id = 0
 
                 Dim jsonText = Json.JsonSerializer.Serialize(createRow_)

@@ -310,7 +310,7 @@ Public Class CLS_ConsumosAYBBAL
         Dim mSubSet As CoreFoundation.eBook.EntityObjects.InternalBooks.CLS_SubsetInfo = mSubSetBAL.GetSubSetConfiguration(SubSetName)
         Dim m_ButtonBAL As New CoreFoundation.eBook.BusinessLayer.InternalBooks.CLS_Button
         Dim mButton As New CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo
-        Dim mButtonCriteria As New CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo
+        Dim mButtonDelete As New CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo
 
         Dim mButtons As New List(Of CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo)
         Dim mButtons2 As New List(Of CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo)
@@ -335,7 +335,7 @@ Public Class CLS_ConsumosAYBBAL
             .MinetraOptionType = CoreFoundation.Estuder.EntityObjects.CLS_OptionTypeInfo.eMinetraElement.PorCondicion
         End With
 
-        With mButtonCriteria
+        With mButtonDelete
             .ProgramName = "Minetra"
             .ProgramSectionName = "Subconjunto"
             .ProcessType = CoreFoundation.eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo.eType.ExeAsProcess
@@ -343,7 +343,7 @@ Public Class CLS_ConsumosAYBBAL
             .Description = "Elimina registros seleccionados"
             .ExeFullPath = "InterfaseGarberex.exe"
             .ExeParameters = "&USR &PASS DELC &NUM_DOC"
-            mButtons2 = m_ButtonBAL.FindBy(mButtonCriteria)
+            mButtons2 = m_ButtonBAL.FindBy(mButtonDelete)
             .Order = 1
             If Not mButtons2 Is Nothing Then .Id = mButtons2(0).Id
             .MinetraOptionType = CoreFoundation.Estuder.EntityObjects.CLS_OptionTypeInfo.eMinetraElement.PorCondicion
@@ -357,8 +357,8 @@ Public Class CLS_ConsumosAYBBAL
             ' Saved on every run so the button stays linked to the view's current Id.
             m_ButtonBAL.Save(mButton)
 
-            mButtonCriteria.IdConfiguracion = mSubSet.Id
-            m_ButtonBAL.Save(mButtonCriteria)
+            mButtonDelete.IdConfiguracion = mSubSet.Id
+            m_ButtonBAL.Save(mButtonDelete)
 
             mResult = mSubSet
         Else
@@ -395,8 +395,8 @@ Public Class CLS_ConsumosAYBBAL
                 ' to it.
                 m_ButtonBAL.Save(mButton)
 
-                mButtonCriteria.IdConfiguracion = mSubSet.Id
-                m_ButtonBAL.Save(mButtonCriteria)
+                mButtonDelete.IdConfiguracion = mSubSet.Id
+                m_ButtonBAL.Save(mButtonDelete)
 
                 mResult = mSubSet
             Else

@@ -113,8 +113,8 @@ Namespace BusinessLayer
         ''' </summary>
         Public Function GetOrCreateDefaultSubset() As eBook.EntityObjects.InternalBooks.CLS_SubsetInfo
             Dim SubSetInfo As eBook.EntityObjects.InternalBooks.CLS_SubsetInfo = Nothing
-            Dim BookInfo = New eBook.BusinessLayer.InternalBooks.CLS_SubSet
-            Dim FiltrooSubSetInfo As eBook.EntityObjects.InternalBooks.CLS_SubsetInfo = BookInfo.GetSubSetConfiguration(SubSetName)
+            Dim SubSetBal = New eBook.BusinessLayer.InternalBooks.CLS_SubSet
+            Dim FiltrooSubSetInfo As eBook.EntityObjects.InternalBooks.CLS_SubsetInfo = SubSetBal.GetSubSetConfiguration(SubSetName)
             Dim ButtonBal As New eBook.BusinessLayer.InternalBooks.CLS_Button
             Dim ButtonInfo As New eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo
             Dim ButtonInfo2 As New eBOOK.EntityObjects.InternalBooks.CLS_ButtonInfo
@@ -182,7 +182,7 @@ Namespace BusinessLayer
                     .Title = "Facturas a Publico General"
                 End With
                 ' The buttons need the new subset id, so they are saved only after the subset.
-                SubSetInfo.Id = BookInfo.Save(SubSetInfo)
+                SubSetInfo.Id = SubSetBal.Save(SubSetInfo)
                 ButtonInfo.IdConfiguracion = SubSetInfo.Id
                 ButtonInfo2.IdConfiguracion = SubSetInfo.Id
                 ButtonBal.Save(ButtonInfo)

@@ -223,7 +223,7 @@ Namespace DataLayer
                 _list = olDao.GetSeries()
 
                 For Each item As CLS_SerieInfo In _list
-                    Dim l_InfoTitulo As String = My.Resources.SQLFoliosFacturados
+                    Dim l_InfoSQL As String = My.Resources.SQLFoliosFacturados
                     Dim ODaoBook As New eBOOK.BusinessLayer.CLS_Book
                     Dim Info As New CLS_BookInfo
                     Info = ODaoBook.GetBook(item.BookId)
@@ -233,12 +233,12 @@ Namespace DataLayer
                     ' series give "q1 UNION q2 UNION q3". With none, the marker is replaced by an
                     ' empty string.
                     If DAl.GetTipoComprobante(item.OperationType).TipoCfd = TypeCFD.Egreso Then
-                        l_InfoTitulo = l_InfoTitulo.Replace("DBSerieENC", Info.HeaderTableName)
-                        l_InfoTitulo = l_InfoTitulo.Replace("DBSerieDET", Info.DetailTableName)
+                        l_InfoSQL = l_InfoSQL.Replace("DBSerieENC", Info.HeaderTableName)
+                        l_InfoSQL = l_InfoSQL.Replace("DBSerieDET", Info.DetailTableName)
                         If FoliosFacturados = "" Then
-                            FoliosFacturados = l_InfoTitulo
+                            FoliosFacturados = l_InfoSQL
                         Else
-                            FoliosFacturados = String.Format("{0} UNION {1}", FoliosFacturados, l_InfoTitulo)
+                            FoliosFacturados = String.Format("{0} UNION {1}", FoliosFacturados, l_InfoSQL)
                         End If
                     End If
 
@@ -272,17 +272,17 @@ Namespace DataLayer
                 _list = olDao.GetSeries()
 
                 For Each item As CLS_SerieInfo In _list
-                    Dim l_InfoTitulo As String = My.Resources.SQLFacturasEmitidasTXT
+                    Dim l_InfoSQL As String = My.Resources.SQLFacturasEmitidasTXT
                     Dim ODaoBook As New eBOOK.BusinessLayer.CLS_Book
                     Dim Info As New CLS_BookInfo
                     Info = ODaoBook.GetBook(item.BookId)
                     Dim DAl As New CLS_TipoComprobanteBAL
                     If DAl.GetTipoComprobante(item.OperationType).TipoCfd = TypeCFD.Egreso Then
-                        l_InfoTitulo = l_InfoTitulo.Replace("DBSerieENC", Info.HeaderTableName)
+                        l_InfoSQL = l_InfoSQL.Replace("DBSerieENC", Info.HeaderTableName)
                         If FoliosFacturados = "" Then
-                            FoliosFacturados = l_InfoTitulo
+                            FoliosFacturados = l_InfoSQL
                         Else
-                            FoliosFacturados = String.Format("{0} UNION {1}", FoliosFacturados, l_InfoTitulo)
+                            FoliosFacturados = String.Format("{0} UNION {1}", FoliosFacturados, l_InfoSQL)
                         End If
                     End If
 
@@ -861,7 +861,7 @@ Namespace DataLayer
 
 
                 For Each item As CLS_SerieInfo In _list
-                    Dim l_InfoTitulo As String = My.Resources.spTriggersGranTotal
+                    Dim l_InfoSQL As String = My.Resources.spTriggersGranTotal
                     Dim ODaoBook As New eBOOK.BusinessLayer.CLS_Book
                     Dim Info As New CLS_BookInfo
                     Info = ODaoBook.GetBook(item.BookId)
@@ -872,9 +872,9 @@ Namespace DataLayer
                     ' existing name.
                     l_Statement = $"IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[{l_NameTrigger}]') AND type in (N'TR')) DROP TRIGGER [dbo].[{l_NameTrigger}]"
                     SQLDisconectedSchema.ExecuteNonQuery(l_Statement, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
-                    l_InfoTitulo = l_InfoTitulo.Replace("DBENC", Info.HeaderTableName)
-                    l_InfoTitulo = l_InfoTitulo.Replace("NAMETRIGGER", l_NameTrigger)
-                    SQLDisconectedSchema.ExecuteNonQuery(l_InfoTitulo, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
+                    l_InfoSQL = l_InfoSQL.Replace("DBENC", Info.HeaderTableName)
+                    l_InfoSQL = l_InfoSQL.Replace("NAMETRIGGER", l_NameTrigger)
+                    SQLDisconectedSchema.ExecuteNonQuery(l_InfoSQL, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
 
                 Next
             Catch ex As Exception

@@ -24,15 +24,15 @@ Namespace DataLayer
                 Dim sCmd As String
                 Dim InfoOpeFG As New CLS_OperacionInfo
                 Dim dao As New CLS_OperacionDAO
-                Dim ComprobanteGLobalIntfo As New CLS_SerieInfo
+                Dim RecepcionSerieInfo As New CLS_SerieInfo
                 Dim Book As New CoreFoundation.eBOOK.BusinessLayer.CLS_Book
                 Dim objBookInfo As CoreFoundation.eBook.EntityObjects.CLS_BookInfo
                 Dim BalGalbedex As New Facturak.BusinessLayer.Interfaces.CLS_GalbedexOnQBAL
-                Dim ObjHFactor As Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo = BalGalbedex.LoadGeneralConfiguracion()
+                Dim OnQConfigInfo As Facturak.EntityObjects.Interfaces.CLS_GalbedexOnQInfo = BalGalbedex.LoadGeneralConfiguracion()
 
                 Dim SerieInfo As New Facturak.CLS_SerieInfo()
                 Dim SerieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = PROCNASA.GLOBAL.CONFIG.SystemConnectionString}
-                SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(ObjHFactor.SeriePublicoGral.ToString), ObjHFactor.SeriePublicoGral.ToString, IIf(Not IsDBNull(ObjHFactor.Serie.ToString), ObjHFactor.Serie.ToString, SerieBAL.GetSerie(1))))
+                SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(OnQConfigInfo.SeriePublicoGral.ToString), OnQConfigInfo.SeriePublicoGral.ToString, IIf(Not IsDBNull(OnQConfigInfo.Serie.ToString), OnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1))))
 
 
                 Dim InfoSucursal As New Facturak.CLS_SurcursalInfo
@@ -46,7 +46,7 @@ Namespace DataLayer
 
                 ' Only BookId is set, so GetOperacion below reads each folio from the front-desk
                 ' book rather than from the invoice serie's book.
-                ComprobanteGLobalIntfo.BookId = objBookInfo.Id
+                RecepcionSerieInfo.BookId = objBookInfo.Id
 
                 If Folios = "ALL" Then
                     sCmd = String.Format("Select num_doc from {0} where num_doc > 0 and isnull(extranumerico10,0) = 0 and RFC = '{1}'", objBookInfo.HeaderTableName, SqlTexto(RFC))
@@ -65,7 +65,7 @@ Namespace DataLayer
                 For Each rowEncabezado As DataRow In dtHeader.Rows
                     ContRow += 1
                     InfoOpeFG.Id = CType(rowEncabezado("num_doc"), Integer)
-                    InfoOpeFG = dao.GetOperacion(ComprobanteGLobalIntfo, InfoOpeFG)
+                    InfoOpeFG = dao.GetOperacion(RecepcionSerieInfo, InfoOpeFG)
                     ' Header values such as currency, rates, regime and observations come only
                     ' from the first row. The query has no ORDER BY, so which folio comes first is
                     ' not fixed. All folios are assumed to share currency and tax rates.
@@ -156,7 +156,7 @@ Namespace DataLayer
                         ' Only "ALL" sets a receptor email here. Invoices for an explicit folio
                         ' list get none.
                         If Folios = "ALL" Then
-                            InfoCalculo.Receptor.Email = ObjHFactor.CorreoFG
+                            InfoCalculo.Receptor.Email = OnQConfigInfo.CorreoFG
                         End If
                     End If
                     ' FormaPago comes from the folio with the largest TotalImporte. The comparison
@@ -233,7 +233,7 @@ Namespace DataLayer
                 If Folios = "ALL" Then
                     ' These are process-wide settings read during CFD creation, so they must be
                     ' set before CreateCfdWithLorvavexLibrary2.
-                    MOD_General.gSystemConfig.TempDirectory = String.Format("{0}TEMP", Procnasa.Funciones.mod_path_(ObjHFactor.DirectorioDeSalida))
+                    MOD_General.gSystemConfig.TempDirectory = String.Format("{0}TEMP", Procnasa.Funciones.mod_path_(OnQConfigInfo.DirectorioDeSalida))
                     MOD_General.gSystemConfig.ModuleName = "eFact"
 
                     Dim BalTipoComprobante As New CLS_TipoComprobanteBAL
@@ -257,7 +257,7 @@ Namespace DataLayer
                     Dim BalComprobante As New Facturak.BusinessLayer.CLS_ComprobanteBAL
                     SetNewMensaje("Imprimiendo Factura Global", EntityObjects.CLS_BitacoraINFO.eTipoMensaje.Informacion, Interfase, True)
 
-                    infoComprobante1.Email = ObjHFactor.CorreoFG
+                    infoComprobante1.Email = OnQConfigInfo.CorreoFG
                     Try
                         ' Printing and emailing are handed to efacturas.exe in the application
                         ' folder. The process is started without waiting and its exit code is not
@@ -306,25 +306,25 @@ Namespace DataLayer
                             onq_confirmation_Num = String.Concat(_dtHeader.Rows(0)("confirmation_num").ToString.Trim, "0", _dtHeader.Rows(0)("room_id").ToString.Trim)
                         End If
                         Dim sCmd As String
-                        Dim ComprobanteGLobalIntfo As Facturak.CLS_SerieInfo = New Facturak.CLS_SerieInfo()
+                        Dim SerieInfo As Facturak.CLS_SerieInfo = New Facturak.CLS_SerieInfo()
                         Dim SerieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = PROCNASA.GLOBAL.CONFIG.SystemConnectionString}
                         Dim Book As New CoreFoundation.eBOOK.BusinessLayer.CLS_Book
                         Dim objBookInfo As CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New CoreFoundation.eBook.EntityObjects.CLS_BookInfo
 
-                        Dim ContienePagoConPaymentCard As Boolean = False
+                        Dim IsCXC As Boolean = False
                         ' Any "DIRECT BILL" line switches the lookup to the SerieCXC series.
                         For Each row As DataRow In _dtDetail.Rows
                             If row("trans_desc").ToString.Trim = "DIRECT BILL" Then
-                                ContienePagoConPaymentCard = True
+                                IsCXC = True
                             End If
                         Next
-                        If ContienePagoConPaymentCard Then
-                            ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
+                        If IsCXC Then
+                            SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
                         Else
-                            ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
+                            SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
                         End If
 
-                        objBookInfo = Book.GetBook(ComprobanteGLobalIntfo.BookId)
+                        objBookInfo = Book.GetBook(SerieInfo.BookId)
 
                         ' Placeholder {2} comes before {1}, so the expected nodeorden is the
                         ' file-name segment followed by the stay key.
@@ -390,24 +390,24 @@ Namespace DataLayer
                         onq_confirmation_Num = String.Concat(_dtHeader.Rows(0)("confirmation_num").ToString.Trim, "0", _dtHeader.Rows(0)("room_id").ToString.Trim)
                     End If
                     Dim sCmd As String
-                    Dim ComprobanteGLobalIntfo As Facturak.CLS_SerieInfo = New Facturak.CLS_SerieInfo()
+                    Dim SerieInfo As Facturak.CLS_SerieInfo = New Facturak.CLS_SerieInfo()
                     Dim SerieBAL As New Facturak.BusinessLayer.CLS_SerieBAL With {.ConnectionString = PROCNASA.GLOBAL.CONFIG.SystemConnectionString}
                     Dim Book As New CoreFoundation.eBOOK.BusinessLayer.CLS_Book
                     Dim objBookInfo As CoreFoundation.eBook.EntityObjects.CLS_BookInfo = New CoreFoundation.eBook.EntityObjects.CLS_BookInfo
 
-                    Dim ContienePagoConPaymentCard As Boolean = False
+                    Dim IsCXC As Boolean = False
                     For Each row As DataRow In _dtDetail.Rows
                         If row("trans_desc").ToString.Trim = "DIRECT BILL" Then
-                            ContienePagoConPaymentCard = True
+                            IsCXC = True
                         End If
                     Next
-                    If ContienePagoConPaymentCard Then
-                        ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
+                    If IsCXC Then
+                        SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.SerieCXC), RenvovikOnQConfigInfo.SerieCXC, IIf(Not String.IsNullOrEmpty(RenvovikOnQConfigInfo.Serie), RenvovikOnQConfigInfo.Serie, SerieBAL.GetSerie(1))))
                     Else
-                        ComprobanteGLobalIntfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
+                        SerieInfo = SerieBAL.GetSeriesBySerie(IIf(Not IsDBNull(RenvovikOnQConfigInfo.Serie.ToString), RenvovikOnQConfigInfo.Serie.ToString, SerieBAL.GetSerie(1)))
                     End If
 
-                    objBookInfo = Book.GetBook(ComprobanteGLobalIntfo.BookId)
+                    objBookInfo = Book.GetBook(SerieInfo.BookId)
 
                     sCmd = String.Format("Select nodeorden from {0} where num_doc > 0 and isnull(isgenerated,0) = 0 and isnull(iscancelled,0) = 0 and nodeorden = '{2}{1}' and observaciones10 = '{2}'", objBookInfo.HeaderTableName, SqlTexto(onq_confirmation_Num), SqlTexto(StrNameInfo(5)))
 
