@@ -209,8 +209,8 @@ Namespace Classes
         End Sub
 
         Private Sub GeneraTXT()
-            Dim ObjBAL As New xHIP03001 With {.WindowState = FormWindowState.Normal}
-            ObjBAL.ShowDialog()
+            Dim frmGeneraTXT As New xHIP03001 With {.WindowState = FormWindowState.Normal}
+            frmGeneraTXT.ShowDialog()
         End Sub
 #End Region
     End Class

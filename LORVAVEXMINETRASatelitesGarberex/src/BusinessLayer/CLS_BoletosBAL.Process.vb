@@ -175,8 +175,7 @@ Partial Public Class CLS_BoletosBAL
 
     Public Async Sub Process() Implements IBoletosInterfase.Process
         Try
-            ' The exit condition is never true, so this loop repeats every five seconds for as
-            ' long as the process runs.
+            ' This loop repeats every five seconds for as long as the process runs.
             Do
                 Try
                     ' Configuration is loaded only while it is Nothing, so after a successful load
@@ -215,7 +214,7 @@ Partial Public Class CLS_BoletosBAL
                 End Try
 
                 Thread.Sleep(5000)
-            Loop Until 1 <> 1
+            Loop
         Catch ex As Exception
             CLS_EventLog.WriteToEventLog(ex.Message, "Interfase Garberex", EventLogEntryType.Error, "Application")
             SetNewMensaje("CLS_BoletosBAL.ProcessBoletos: " & ex.Message, eTipoMensaje.MsgError, True, True)

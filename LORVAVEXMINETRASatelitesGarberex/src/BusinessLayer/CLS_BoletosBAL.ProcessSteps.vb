@@ -392,7 +392,7 @@ Partial Public Class CLS_BoletosBAL
         Try
             ' Runs until the thread ends, with a five-second pause. A failure in one pass is
             ' logged and the loop continues.
-            While 1 = 1
+            While True
                 Try
                     ProcessXMLOnQ_BackEnd()
                 Catch ex As Exception

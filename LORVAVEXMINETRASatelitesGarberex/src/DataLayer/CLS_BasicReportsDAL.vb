@@ -217,7 +217,6 @@ Namespace DataLayer
                 l_Statement =
                $"IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[{rptRefacturar}]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[{rptRefacturar}]"
                 SQLDisconectedSchema.ExecuteNonQuery(l_Statement, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
-                FoliosFacturados = ""
                 Dim olDao As New CLS_SerieBAL
                 Dim _list As New List(Of CLS_SerieInfo)
                 _list = olDao.GetSeries()
@@ -266,7 +265,6 @@ Namespace DataLayer
                 l_Statement =
                $"IF  EXISTS (SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[{spFacturasEmitidasTXT}]') AND type in (N'P', N'PC')) DROP PROCEDURE [dbo].[{spFacturasEmitidasTXT}]"
                 SQLDisconectedSchema.ExecuteNonQuery(l_Statement, LORVAVEX.PROCNASA.GLOBAL.CONFIG.SystemConnectionString, _Timeout)
-                FoliosFacturados = ""
                 Dim olDao As New CLS_SerieBAL
                 Dim _list As New List(Of CLS_SerieInfo)
                 _list = olDao.GetSeries()
@@ -851,9 +849,6 @@ Namespace DataLayer
         Public Sub CreateTrigges()
             Try
                 Dim l_Statement As String
-                Dim FoliosFacturados As String = ""
-                l_Statement = ""
-                FoliosFacturados = ""
                 Dim olDao As New CLS_SerieBAL
                 Dim _list As New List(Of CLS_SerieInfo)
                 _list = olDao.GetSeries()
